@@ -298,7 +298,7 @@ Public Class DBLayer
     'Layer Data Serialisation
     Public Shared Function DeserialzeLayerData(ByVal data() As Byte) As ArrayList
         Dim bf As BinaryFormatter = New BinaryFormatter()
-        bf.Binder = New SOAPBinder()
+        bf.Binder = New MarkupSerializationBinder()
 
         Dim bytes As Byte() = Ionic.Zlib.GZipStream.UncompressBuffer(data)
 

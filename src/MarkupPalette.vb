@@ -266,12 +266,12 @@ Public Class MarkupPalette
     End Sub
 
     ''' <summary>
-    ''' Deep copy by binary round trip; the whole object graph must be serializable, and SOAPBinder
-    ''' resolves the types.
+    ''' Deep copy by binary round trip; the whole object graph must be serializable, and
+    ''' MarkupSerializationBinder resolves the types.
     ''' </summary>
     Private Function CopyObject(ByVal obj As Object) As Object
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-        bf.Binder = New SOAPBinder()
+        bf.Binder = New MarkupSerializationBinder()
         Dim stream As New System.IO.MemoryStream()
         bf.Serialize(stream, obj)
         stream.Position = 0

@@ -371,7 +371,6 @@ Public Class ucMarkupTree
         End If
 
         GC.Collect()
-        GC.WaitForFullGCComplete()
         GC.WaitForPendingFinalizers()
     End Sub
 
@@ -729,7 +728,7 @@ Public Class ucMarkupTree
                                     ' Takes the first row for the UID. If there is none this
                                     ' throws, and the handler below restores the dummy.
                                     Dim changedItem = GetChangeNode(element("HEADER_UID"),
-                                                                     DBLayer.SelectLayerByUid(m_ds, element("UID"))(0)("DATA"),
+                                                                     DBLayer.SelectLayerByUid(m_ds, element("UID")).Rows(0)("DATA"),
                                                                      element)
 
                                     nodeNewMarkups.Nodes.Add(changedItem)
@@ -740,7 +739,7 @@ Public Class ucMarkupTree
                                 ElseIf element("IS_NEW") = True Then
 
                                     Dim newItem = GetNewItemNode(element("HEADER_UID"),
-                                                                 DBLayer.SelectLayerByUid(m_ds, element("UID"))(0)("DATA"),
+                                                                 DBLayer.SelectLayerByUid(m_ds, element("UID")).Rows(0)("DATA"),
                                                                  element)
 
                                     nodeNewItems.Nodes.Add(newItem)
