@@ -583,7 +583,7 @@ Public Class ucMarkupTree
         BuildTree(m_ds, m_secPol, m_UserId)
     End Sub
 
-    Private Sub mnuFilterOpen_Click(sender As Object, e As EventArgs) Handles mnuFilterClosed.Click, mnuFilterCloudExport.Click, mnuFilterReviewed.Click, mnuFilterReleased.Click, mnuFilterInvalid.Click, mnuFilterOpen.Click, mnuFilterAborted.Click
+    Private Sub mnuFilterOpen_Click(sender As Object, e As EventArgs) Handles mnuFilterClosed.Click, mnuFilterCloudExport.Click, mnuFilterFixed.Click, mnuFilterReviewed.Click, mnuFilterReleased.Click, mnuFilterInvalid.Click, mnuFilterOpen.Click, mnuFilterAborted.Click
         BuildTree(m_ds, m_secPol, m_UserId)
     End Sub
 

@@ -160,6 +160,16 @@ Namespace ISH.WinForms
     Public Class TreeGridCell
         Inherits DataGridViewTextBoxCell
 
+        ''' <summary>The text's size widened by the indent, the glyph and the image.</summary>
+        Protected Overrides Function GetPreferredSize(graphics As Graphics, cellStyle As DataGridViewCellStyle, rowIndex As Integer, constraintSize As Size) As Size
+            Dim size = MyBase.GetPreferredSize(graphics, cellStyle, rowIndex, constraintSize)
+            Dim node = TryCast(OwningRow, TreeGridNode)
+            Dim grid = TryCast(DataGridView, TreeGridView)
+            If node Is Nothing OrElse grid Is Nothing Then Return size
+            Dim imageWidth = If(grid.ImageList Is Nothing, 0, grid.ImageList.ImageSize.Width + 2)
+            Return New Size(size.Width + (node.Level + 1) * grid.glypthWidth + imageWidth, size.Height)
+        End Function
+
         Protected Overrides Sub Paint(graphics As Graphics, clipBounds As Rectangle, cellBounds As Rectangle, rowIndex As Integer,
                                       cellState As DataGridViewElementStates, value As Object, formattedValue As Object, errorText As String,
                                       cellStyle As DataGridViewCellStyle, advancedBorderStyle As DataGridViewAdvancedBorderStyle,

@@ -2,6 +2,9 @@ Imports ISH
 Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.PlugInLib
 Imports ISH.XMLStructure
+Imports System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>What the tests set up as the host would: a new database file, the user, drawing elements.</summary>
 Friend Module TestHost
@@ -47,6 +50,29 @@ Friend Module TestHost
             Console.SetOut(before)
         End Try
         Return writer.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Answers the next modal dialog (a MsgBox) with the result. The function stops waiting and gives
+    ''' the dialog's caption, or Nothing when none came.
+    ''' </summary>
+    Friend Function AnswerDialog(result As DialogResult) As Func(Of String)
+        Dim caption As String = Nothing
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each form As Form In New ArrayList(Application.OpenForms)
+                                       If form.Modal Then
+                                           timer.Stop()
+                                           caption = form.Text
+                                           form.DialogResult = result
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Return Function()
+                   timer.Stop()
+                   Return caption
+               End Function
     End Function
 
 End Module
