@@ -593,7 +593,7 @@ Public Class Markup
                 item.GraphObject.SuspendAE()
                 ' Definitions and layers are only added when missing, so several items sharing
                 ' a block or a layer do not collide on existing keys.
-                If Not doc.GeomGroupDefinitions.ContainsKey(item.Definition.Name) Then
+                If item.Definition IsNot Nothing AndAlso Not doc.GeomGroupDefinitions.ContainsKey(item.Definition.Name) Then
                     doc.GeomGroupDefinitions.Add(item.Definition, item.Definition.Name)
                 End If
                 If Not doc.LayerManager.AllLayers.ContainsKey(item.GraphObject.LayerName) Then

@@ -5,25 +5,30 @@ Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.XMLStructure.XMLDocument
 
 Namespace ISH
+    ''' <summary>Each entry is one line on standard error; a Show entry marks where the host shows a dialog.</summary>
     Public NotInheritable Class LogHandler
+        Private Shared Sub Write(kind As String, source As Type, message As String, ex As Exception)
+            Console.Error.WriteLine(kind & " " & source.Name & ": " & message & If(ex Is Nothing, "", " " & ex.ToString()))
+        End Sub
+
         Public Shared Sub LogWarn(source As Type, message As String)
-            Console.Error.WriteLine("WARN " & source.Name & ": " & message)
+            Write("LOG WARN", source, message, Nothing)
         End Sub
 
         Public Shared Sub LogError(source As Type, message As String, ex As Exception)
-            Console.Error.WriteLine("ERROR " & source.Name & ": " & message & " " & ex?.ToString())
+            Write("LOG ERROR", source, message, ex)
         End Sub
 
         Public Shared Sub ShowWarn(source As Type, message As String, ex As Exception)
-            LogWarn(source, message)
+            Write("SHOW WARN", source, message, Nothing)
         End Sub
 
         Public Shared Sub ShowWarn(source As Type, message As String, caption As String, ex As Exception)
-            LogWarn(source, caption & " " & message)
+            Write("SHOW WARN", source, caption & " " & message, Nothing)
         End Sub
 
         Public Shared Sub ShowError(source As Type, message As String, ex As Exception)
-            LogError(source, message, ex)
+            Write("SHOW ERROR", source, message, ex)
         End Sub
     End Class
 End Namespace

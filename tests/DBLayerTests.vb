@@ -53,7 +53,7 @@ Public Class DBLayerTests
         Next
         DBLayer.InsertUpdateChange(ds, Guid.NewGuid(), h, Dwg, Dwf, "Markup_1", DBLayer.SerializeItemData(New MarkupChange(gone) With {.IsDeleted = True}), "OPEN", 7)
 
-        Dim output = StandardOutput(Sub() DBLayer.UpdateHeaderState(ds, h, "RELEASED", 7))
+        Dim output = Captured(Sub() DBLayer.UpdateHeaderState(ds, h, "RELEASED", 7))
         Assert.Contains("MarkupHeader_" & h.ToString() & ": Offen -> Freigegeben", output)
         Assert.Equal({"RELEASED"}, Rows(DBLayer.SelectHeader(ds, h), "STATE"))
         Assert.All(Rows(DBLayer.SelectLayer(ds, h), "STATE"), Sub(s) Assert.Equal("RELEASED", s))

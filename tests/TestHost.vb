@@ -2,6 +2,7 @@ Imports ISH
 Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.PlugInLib
 Imports ISH.XMLStructure
+Imports ISH.XMLStructure.XMLDocument
 Imports System.Windows.Forms
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -39,17 +40,46 @@ Friend Module TestHost
         Return table.Rows.Cast(Of DataRow)().Select(Function(r) r(column).ToString()).ToArray()
     End Function
 
-    ''' <summary>Runs the action and gives what it wrote to standard output.</summary>
-    Friend Function StandardOutput(action As Action) As String
-        Dim before = Console.Out
+    ''' <summary>Runs the action and gives what it wrote to standard output, or to standard error.</summary>
+    Friend Function Captured(action As Action, Optional standardError As Boolean = False) As String
+        Dim before = If(standardError, Console.Error, Console.Out)
         Dim writer As New StringWriter()
-        Console.SetOut(writer)
+        If standardError Then Console.SetError(writer) Else Console.SetOut(writer)
         Try
             action()
         Finally
-            Console.SetOut(before)
+            If standardError Then Console.SetError(before) Else Console.SetOut(before)
         End Try
         Return writer.ToString()
+    End Function
+
+    ''' <summary>The data source of the project active when Markup.Instance is first built.</summary>
+    Friend ReadOnly Property HostDataSource As ISHDataSource
+        Get
+            If XMLProject.ActiveProject Is Nothing Then XMLProject.ActiveProject = New XMLProject With {.DefaultDataSource = NewDataSource()}
+            Return XMLProject.ActiveProject.DefaultDataSource
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Opens a drawing as the host does: icons S1 and S2, group instance G1 with an attribute, polyline
+    ''' P1 and text T1 under an ISH layer, made current and main document, then XMLDocChanged.
+    ''' </summary>
+    Friend Function OpenDrawing(Optional dwgPath As String = Nothing) As XMLDoc
+        Dim ds = HostDataSource
+        Dim name = "/plans/" & Guid.NewGuid().ToString("N")
+        Dim doc As New XMLDoc With {.DWGPath = If(dwgPath, name & ".dwg"), .XMLPath = name & ".dwf.xml"}
+        doc.GraphDoc.LayerManager.AddLayer("ISH")
+        For Each element As ISHGBase In {Icon("S1", 0, 0), Icon("S2", 5, 5), Instance("G1", "TUER", 10, 10),
+                                         WithNode(New ISHGPolyLine With {.Name = "P1", .LayerName = "0", .Area = 4}),
+                                         WithNode(New ISHGText With {.Name = "T1", .LayerName = "0", .Text = "Eingang"})}
+            element.Document = doc.GraphDoc
+            doc.GraphDoc.GraphObjects.Add(element, element.Name)
+        Next
+        XMLDoc.CurrentXMLDoc = doc
+        XMLDoc.MainXMLDoc = doc
+        Markup.Instance.XMLDocChanged(doc)
+        Return doc
     End Function
 
     ''' <summary>
