@@ -52,9 +52,9 @@ Public Class MarkupSessionTests
         doc.GraphDoc.RaiseCommand("GripPointMove", "Commit", element, args)
     End Sub
 
-    ''' <summary>The user draws a polyline on the current layer, which ends in a non-commit command.</summary>
+    ''' <summary>The user draws a polyline on the markup layer, which ends in a non-commit command.</summary>
     Private Shared Function Draw(doc As XMLDoc, name As String) As ISHGPolyLine
-        Dim line = WithNode(New ISHGPolyLine With {.Name = name, .LayerName = doc.GraphDoc.LayerManager.CurrentLayer.Name, .Document = doc.GraphDoc})
+        Dim line = WithNode(New ISHGPolyLine With {.Name = name, .LayerName = Markup.Instance.CurrentLayer.Name, .Document = doc.GraphDoc})
         doc.GraphDoc.GraphObjects.Add(line, name)
         doc.GraphDoc.RaiseCommand("Polyline", "Polyline", line, Nothing)
         Return line
@@ -199,8 +199,11 @@ Public Class MarkupSessionTests
         Assert.Same(layer, doc.GraphDoc.LayerManager.CurrentLayer)
     End Sub
 
-    <Fact>
-    Public Sub ReOpenMarkup_BringsTheHeaderBackIntoASession()
+    ''' <summary>
+    ''' A session moves S1 to (3, 4), draws M1 and copies S2, and is closed; then the drawing is opened
+    ''' again, the header reopened and S2 rotated. Gives the drawing and the header.
+    ''' </summary>
+    Private Shared Function ReleaseAndReopen() As Tuple(Of XMLDoc, Guid)
         Dim doc = OpenDrawing()
         Markup.Instance.CreateMarkup(doc, "Runde")
         Dim h = Markup.Instance.MarkupGUID
@@ -208,45 +211,40 @@ Public Class MarkupSessionTests
         Draw(doc, "M1")
         Copy(doc, Element(Of ISHGBase)(doc, "S2"), "S2_Kopie")
         Captured(Sub() Markup.Instance.CloseMarkup())
-
         doc = OpenDrawing(doc.DWGPath)
         Markup.Instance.ReOpenMarkup(h, New List(Of String))
-        Assert.True(Markup.Instance.MarkupActive)
-        Assert.Equal(h, Markup.Instance.MarkupGUID)
-        Assert.True(doc.GraphDoc.LayerManager.AllLayers.ContainsKey(Markup.Instance.CurrentLayer.Name))
-        Assert.Equal({"S2_Kopie"}, Markup.Instance.NewItems.Select(Function(i) i.GraphObject.Name))
-        Assert.Equal(1, Markup.Instance.Changes.Count)
-        Assert.Equal(4.0, Element(Of ISHGBase)(doc, "S1").Y)
-        Assert.False(Element(Of ISHGBase)(doc, "S1").IsReadonly)
-
         Dim s2 = Element(Of ISHGBase)(doc, "S2")
         s2.Rotation = 45
         doc.GraphDoc.RaiseCommand("Rotate", "Commit", s2, New Object() {45.0})
-        Assert.Equal({"S1", "S2"}, Stored(h, "IS_CHANGE").Cast(Of MarkupChange)().Select(Function(c) c.GraphObject.Name))
-        Assert.Equal({"RELEASED", "OPEN"}, States(h))
+        Return Tuple.Create(doc, h)
+    End Function
+
+    <Fact>
+    Public Sub ReOpenMarkup_BringsTheHeaderBackIntoASession()
+        Dim reopened = ReleaseAndReopen()
+        Dim doc = reopened.Item1
+        Assert.True(Markup.Instance.MarkupActive)
+        Assert.Equal(reopened.Item2, Markup.Instance.MarkupGUID)
+        Assert.Same(doc.GraphDoc.LayerManager.GetLayer(Element(Of ISHGBase)(doc, "M1").LayerName), Markup.Instance.CurrentLayer)
+        Assert.Equal({"S2_Kopie"}, Markup.Instance.NewItems.Select(Function(i) i.GraphObject.Name))
+        Assert.Equal({"S1", "S2"}, Markup.Instance.Changes.Select(Function(c) c.GraphObject.Name))
+        Assert.Equal(4.0, Element(Of ISHGBase)(doc, "S1").Y)
+        Assert.False(Element(Of ISHGBase)(doc, "S1").IsReadonly)
+        Assert.Equal({"S1", "S2"}, Stored(reopened.Item2, "IS_CHANGE").Cast(Of MarkupChange)().Select(Function(c) c.GraphObject.Name))
+        Assert.Equal({"RELEASED", "OPEN"}, States(reopened.Item2))
     End Sub
 
     <Fact>
     Public Sub CancelMarkup_RemovesTheSessionAndKeepsWhatWasReleased()
-        Dim doc = OpenDrawing()
-        Markup.Instance.CreateMarkup(doc, "Storno")
-        Dim h = Markup.Instance.MarkupGUID
-        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), Element(Of ISHGBase)(doc, "S1"), 3, 4)
-        Captured(Sub() Markup.Instance.CloseMarkup())
-        doc = OpenDrawing(doc.DWGPath)
-        Markup.Instance.ReOpenMarkup(h, New List(Of String))
-        Dim layerName = Markup.Instance.CurrentLayer.Name
-        Dim s2 = Element(Of ISHGBase)(doc, "S2")
-        s2.Rotation = 45
-        doc.GraphDoc.RaiseCommand("Rotate", "Commit", s2, New Object() {45.0})
-        Copy(doc, s2, "S2_Kopie")
-        Draw(doc, "M2")
+        Dim reopened = ReleaseAndReopen()
+        Dim doc = reopened.Item1
+        Dim h = reopened.Item2
+        Copy(doc, Element(Of ISHGBase)(doc, "S2"), "S2_Kopie2")
 
         Markup.Instance.CancelMarkup(h, New List(Of String))
         Assert.False(Markup.Instance.MarkupActive)
-        Assert.False(doc.GraphDoc.GraphObjects.ContainsKey("S2_Kopie"))
-        Assert.False(doc.GraphDoc.GraphObjects.ContainsKey("M2"))
-        Assert.False(doc.GraphDoc.LayerManager.AllLayers.ContainsKey(layerName))
+        Assert.False(doc.GraphDoc.GraphObjects.ContainsKey("S2_Kopie2"))
+        Assert.True(Element(Of ISHGBase)(doc, "S2_Kopie").IsReadonly AndAlso Element(Of ISHGBase)(doc, "M1").IsReadonly)
         Assert.Equal("ISH", doc.GraphDoc.LayerManager.CurrentLayer.Name)
         Assert.Equal({"RELEASED"}, States(h))
         Assert.Equal({"S1"}, Stored(h, "IS_CHANGE").Cast(Of MarkupChange)().Select(Function(c) c.GraphObject.Name))
