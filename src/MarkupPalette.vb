@@ -78,7 +78,7 @@ Public Class MarkupPalette
                                 ' 20 - 5 - 6 - 1 = 8) = "\Elektro", which becomes "Elektro". The
                                 ' root must not end with a backslash, or a file in the root gives
                                 ' length -1.
-                                Dim name As String = file.Substring(SymbolsRootPath.Length, file.Length - dwfFilename.Length - SymbolsRootPath.Length - 1).TrimStart("\"c)
+                                Dim name As String = file.Substring(SymbolsRootPath.Length, file.Length - dwfFilename.Length - SymbolsRootPath.Length - 1).TrimStart("\"c, "/"c)
                                 ' Files directly in the root (length 0) go to the "Allgemein"
                                 ' palette.
                                 If name = String.Empty Then name = "Allgemein"
@@ -224,7 +224,7 @@ Public Class MarkupPalette
                 ' Path relative to the root with the DWG file name, for example
                 ' "C:\Sym\Elektro\a.dwf" with DWG "a.dwg" gives "Elektro\a.dwg".
                 Dim cadPath As String = selItem.XMLDoc.XMLPath
-                cadPath = cadPath.Replace(SymbolsRootPath, "").TrimStart("\"c)
+                cadPath = cadPath.Replace(SymbolsRootPath, "").TrimStart("\"c, "/"c)
                 cadPath = cadPath.Substring(0, cadPath.Length - Path.GetFileName(selItem.XMLDoc.XMLPath).Length)
                 cadPath &= Path.GetFileName(selItem.XMLDoc.DWGPath)
                 ' The argument order is read by On2DEngineCommandExecute: index 1 path, 2

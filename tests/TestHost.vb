@@ -53,10 +53,18 @@ Friend Module TestHost
         Return writer.ToString()
     End Function
 
-    ''' <summary>The data source of the project active when Markup.Instance is first built.</summary>
+    ''' <summary>
+    ''' The data source of the project active when Markup.Instance is first built. Building it starts
+    ''' a palette load that nobody waits for; with no symbols folder set it ends at once.
+    ''' </summary>
     Friend ReadOnly Property HostDataSource As ISHDataSource
         Get
-            If XMLProject.ActiveProject Is Nothing Then XMLProject.ActiveProject = New XMLProject With {.DefaultDataSource = NewDataSource()}
+            If XMLProject.ActiveProject Is Nothing Then
+                XMLProject.ActiveProject = New XMLProject With {.DefaultDataSource = NewDataSource()}
+                FMMarkup.SymbolsRootPath = Nothing
+                Assert.NotNull(Markup.Instance)
+                Threading.Thread.Sleep(200)
+            End If
             Return XMLProject.ActiveProject.DefaultDataSource
         End Get
     End Property
