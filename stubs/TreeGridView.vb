@@ -258,6 +258,13 @@ Namespace ISH.WinForms
             Return True
         End Function
 
+        ''' <summary>Columns that size to their displayed cells follow the rows shown.</summary>
+        Friend Sub ResizeColumns()
+            For Each column As DataGridViewColumn In Columns
+                If column.InheritedAutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells Then AutoResizeColumn(column.Index, DataGridViewAutoSizeColumnMode.DisplayedCells)
+            Next
+        End Sub
+
         Friend Sub UpdateVisibility(node As TreeGridNode)
             If node.Index >= 0 Then node.Visible = node.Shown
             For Each child In node.Nodes.ToList()
@@ -273,6 +280,7 @@ Namespace ISH.WinForms
             ElseIf node.HasChildren Then
                 node.Expand()
             End If
+            ResizeColumns()
         End Sub
 
         Protected Overrides Sub OnCellMouseDown(e As DataGridViewCellMouseEventArgs)
