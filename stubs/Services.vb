@@ -21,10 +21,7 @@ Namespace CloudServices
         Public Shared Property CurrentUser As CloudUser
 
         Public Sub New(url As String)
-            Me.URL = url
         End Sub
-
-        Public ReadOnly Property URL As String
 
         Public Sub Login(userName As String, password As String, domain As String)
         End Sub
