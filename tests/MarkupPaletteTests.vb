@@ -75,6 +75,7 @@ Public Class MarkupPaletteTests
         Dim placed As New List(Of ISHGBase)
         Dim item = m_Palette.PalettsItems("Elektro").Single()
         m_Palette.DrawItem(item, AddressOf placed.Add)
+        doc.GraphDoc.Rotation = Math.PI / 2
         Dim symbol = doc.GraphDoc.PlaceSymbol(40, 50)
 
         Assert.Equal({symbol}, placed)
@@ -85,6 +86,7 @@ Public Class MarkupPaletteTests
         Assert.Equal({"Symbole", "ISH", "Red"}, {layer.Name, layer.ParentName, layer.Color.Name})
         Assert.Equal({"Symbole", "12", "34", "255", "E-SYM", "2F", "2"}, {symbol.LayerName, symbol.GewerkID.ToString(), symbol.ConfigId.ToString(), symbol.ColorInt.ToString(), symbol.AcadLayer, symbol.AcadBlockHandle, symbol.ScaleX.ToString()})
         Assert.Same(CType(item.Item, ISHGGroupInstance).Attributes, symbol.Attributes)
+        Assert.Equal(-90.0, symbol.Rotation)
         Dim node = CType(symbol.AttachedObjects, ISHGraphNode)
         Assert.NotSame(item.Item.AttachedObjects, node)
         Assert.Equal({"Elektro", "Elektro", "SCHALTER"}, {node.ThemeStr, node.ImportedTheme, node.ImportedValues("Typ")})

@@ -305,6 +305,29 @@ Public Class MarkupSessionTests
     End Sub
 
     <Fact>
+    Public Sub XMLDocChanged_FindsElementsByKeyThenByHandleAndSkipsOpenMarkups()
+        Dim doc = OpenDrawing()
+        Dim h = Guid.NewGuid()
+        DBLayer.InsertHeader(m_ds, h, "Handles", "Anna Muster", "amuster", 7, "RELEASED")
+        Dim renamed = Icon("ALT", 0, 0)
+        renamed.AcadHandle = "1F"
+        For Each change In {Tuple.Create(New MarkupChange(renamed, Nothing, Nothing, Nothing, Nothing, New ISHGeometrics.ISHPoint(7, 8)), "RELEASED"),
+                            Tuple.Create(New MarkupChange(Icon("T1", 0, 0), Nothing, Nothing, Nothing, Nothing, New ISHGeometrics.ISHPoint(9, 9)), "OPEN"),
+                            Tuple.Create(New MarkupChange(Icon("WEG", 0, 0)) With {.IsDeleted = True}, "REVIEW")}
+            DBLayer.InsertUpdateChange(m_ds, Guid.NewGuid(), h, doc.DWGPath, "", "Markup_0", DBLayer.SerializeItemData(change.Item1), change.Item2, 7)
+        Next
+        Dim s1 = Element(Of ISHGBase)(doc, "S1")
+        Dim s2 = Element(Of ISHGBase)(doc, "S2")
+        s1.AcadHandle = "1F"
+        s1.MarkupElementId = Guid.NewGuid().ToString()
+        s2.AcadHandle = "1F"
+
+        Dim log = Captured(Sub() Markup.Instance.XMLDocChanged(doc), True)
+        Assert.Equal({0.0, 8.0, 0.0}, {s1.Y, s2.Y, Element(Of ISHGBase)(doc, "T1").Y})
+        Assert.DoesNotContain("WARN", log)
+    End Sub
+
+    <Fact>
     Public Sub PublishChanges_HandsOnToTheRegisteredProvider()
         Dim doc = OpenDrawing()
         Dim s1 = Element(Of ISHGBase)(doc, "S1")

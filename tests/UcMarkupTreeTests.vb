@@ -152,6 +152,19 @@ Public Class UcMarkupTreeTests
     End Sub
 
     <Fact>
+    Public Sub ExpandingASheet_WhoseDataCannotBeReadStaysCollapsed()
+        DBLayer.InsertUpdateChange(m_ds, Guid.NewGuid(), m_Open, "/plans/KG.dwg", "/plans/KG.dwf", "Markup_1", {1, 2, 3}, "OPEN", 7)
+        Dim tree = Show()
+        Dim header = tree.TreeView.Nodes(1)
+        Dim sheet = header.Nodes.Cast(Of MarkupBaseNode)().Single(Function(n) n.Text = "/plans/KG.dwg").Nodes(0)
+        Assert.True(header.Expand() AndAlso sheet.Parent.Expand())
+        Dim message = AnswerDialog(DialogResult.OK)
+        Assert.False(sheet.Expand())
+        Assert.NotNull(message())
+        Assert.IsType(Of MarkupDummyNode)(sheet.Nodes.Cast(Of Object)().Single())
+    End Sub
+
+    <Fact>
     Public Sub RefreshRightClickViewsAndCloudSync()
         Dim tree = Show()
         DBLayer.UpdateHeaderDescription(m_ds, m_Released, "Keller Nord", 8)
