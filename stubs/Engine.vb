@@ -158,7 +158,6 @@ Namespace ISH.ISH2DEngine.ISHLayers
                     If obj.LayerName = name Then m_Document.GraphObjects.Remove(obj.Name)
                 Next
             End If
-            If CurrentLayer IsNot Nothing AndAlso CurrentLayer.Name = name Then CurrentLayer = Nothing
         End Sub
     End Class
 End Namespace

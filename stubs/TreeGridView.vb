@@ -45,7 +45,7 @@ Namespace ISH.WinForms
         End Property
 
         Public Function Add(node As TreeGridNode) As TreeGridNode
-            Dim index = If(m_Owner Is Nothing, If(Grid Is Nothing, 0, Grid.Rows.Count), m_Owner.LastRowIndex() + 1)
+            Dim index = If(m_Owner Is Nothing, m_Grid.Rows.Count, m_Owner.LastRowIndex() + 1)
             m_Nodes.Add(node)
             node.Parent = m_Owner
             If Grid IsNot Nothing Then Grid.InsertNode(index, node)
@@ -63,10 +63,6 @@ Namespace ISH.WinForms
                 Remove(node)
             Next
         End Sub
-
-        Friend Function ToList() As List(Of TreeGridNode)
-            Return m_Nodes.ToList()
-        End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_Nodes.ToList().GetEnumerator()
@@ -120,7 +116,6 @@ Namespace ISH.WinForms
             Set(value As Integer)
                 m_Height = value
                 If value >= MinimumHeight Then MyBase.Height = value
-                If DataGridView IsNot Nothing Then Grid.UpdateVisibility(Me)
             End Set
         End Property
 
@@ -234,14 +229,13 @@ Namespace ISH.WinForms
             If node.Cells.Count = 0 Then node.CreateCells(Me)
             Rows.Insert(index, node)
             node.Visible = node.Shown
-            For Each child In node.Nodes.ToList()
-                index = node.LastRowIndex() + 1
-                InsertNode(index, child)
+            For Each child As TreeGridNode In node.Nodes
+                InsertNode(node.LastRowIndex() + 1, child)
             Next
         End Sub
 
         Friend Sub RemoveNode(node As TreeGridNode)
-            For Each child In node.Nodes.ToList()
+            For Each child As TreeGridNode In node.Nodes
                 RemoveNode(child)
             Next
             If node.Index >= 0 Then Rows.Remove(node)
@@ -267,10 +261,9 @@ Namespace ISH.WinForms
 
         Friend Sub UpdateVisibility(node As TreeGridNode)
             If node.Index >= 0 Then node.Visible = node.Shown
-            For Each child In node.Nodes.ToList()
+            For Each child As TreeGridNode In node.Nodes
                 UpdateVisibility(child)
             Next
-            InvalidateColumn(0)
             Invalidate()
         End Sub
 

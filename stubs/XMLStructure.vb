@@ -120,10 +120,8 @@ Namespace ISH.XMLStructure.ISHTypeDescriptor
         Public Property IsMarkupActive As Boolean
 
         Public Shared Function Instance(name As String) As ISHPropertyGrid
-            SyncLock s_Grids
-                If Not s_Grids.ContainsKey(name) Then s_Grids.Add(name, New ISHPropertyGrid())
-                Return s_Grids(name)
-            End SyncLock
+            If Not s_Grids.ContainsKey(name) Then s_Grids.Add(name, New ISHPropertyGrid())
+            Return s_Grids(name)
         End Function
 
         ''' <summary>The host's user editing a value in the grid; gives whether a handler took it.</summary>

@@ -44,7 +44,8 @@ Public Class MarkupSessionTests
     End Function
 
     ''' <summary>The user drags the element's grip (or its attribute's) to a new place.</summary>
-    Private Shared Sub GripMove(doc As XMLDoc, element As ISHGBase, grip As ISHGBase, x As Double, y As Double)
+    Private Shared Sub GripMove(doc As XMLDoc, element As ISHGBase, x As Double, y As Double, Optional grip As ISHGBase = Nothing)
+        grip = If(grip, element)
         Dim args = New Object() {New ISHGGripPoint With {.Tag = grip}}
         doc.GraphDoc.RaiseCommand("Abort", "GripPointMove", element, args)
         grip.X = x
@@ -112,8 +113,8 @@ Public Class MarkupSessionTests
         Dim g1 = Element(Of ISHGGroupInstance)(doc, "G1")
         Dim grid = ISHPropertyGrid.Instance("Eigenschaften")
 
-        GripMove(doc, s1, s1, 3, 4)
-        GripMove(doc, g1, g1.Attributes(0), 20, 21)
+        GripMove(doc, s1, 3, 4)
+        GripMove(doc, g1, 20, 21, g1.Attributes(0))
         s2.Rotation = 90
         doc.GraphDoc.RaiseCommand("Rotate", "Commit", s2, New Object() {30.0})
         s2.SelectMe(False)
@@ -162,7 +163,7 @@ Public Class MarkupSessionTests
         Markup.Instance.CreateMarkup(doc, "Freigabe")
         Dim h = Markup.Instance.MarkupGUID
         Dim layer = Markup.Instance.CurrentLayer
-        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), Element(Of ISHGBase)(doc, "S1"), 1, 1)
+        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), 1, 1)
         Draw(doc, "M1")
         Copy(doc, Element(Of ISHGBase)(doc, "S2"), "S2_Kopie")
 
@@ -207,7 +208,7 @@ Public Class MarkupSessionTests
         Dim doc = OpenDrawing()
         Markup.Instance.CreateMarkup(doc, "Runde")
         Dim h = Markup.Instance.MarkupGUID
-        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), Element(Of ISHGBase)(doc, "S1"), 3, 4)
+        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), 3, 4)
         Draw(doc, "M1")
         Copy(doc, Element(Of ISHGBase)(doc, "S2"), "S2_Kopie")
         Captured(Sub() Markup.Instance.CloseMarkup())
@@ -266,7 +267,7 @@ Public Class MarkupSessionTests
         Dim doc = OpenDrawing()
         Markup.Instance.CreateMarkup(doc, "Plan")
         Dim h = Markup.Instance.MarkupGUID
-        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), Element(Of ISHGBase)(doc, "S1"), 3, 4)
+        GripMove(doc, Element(Of ISHGBase)(doc, "S1"), 3, 4)
         Dim s2 = Element(Of ISHGBase)(doc, "S2")
         s2.Rotation = 90
         doc.GraphDoc.RaiseCommand("Rotate", "Commit", s2, New Object() {90.0})
@@ -300,7 +301,7 @@ Public Class MarkupSessionTests
         Dim other = OpenDrawing()
         Assert.True(Markup.Instance.MarkupActive)
         Assert.StartsWith("Markup_", other.GraphDoc.LayerManager.CurrentLayer.Name)
-        GripMove(other, Element(Of ISHGBase)(other, "S2"), Element(Of ISHGBase)(other, "S2"), 8, 8)
+        GripMove(other, Element(Of ISHGBase)(other, "S2"), 8, 8)
         Assert.Equal({other.DWGPath}, Rows(DBLayer.SelectChange(m_ds, h, Nothing), "DWG_NAME"))
     End Sub
 
