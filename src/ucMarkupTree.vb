@@ -249,10 +249,10 @@ Public Class ucMarkupTree
         'Header und Layer selektieren
         If secPol.GroupLevel <= 100 Then
             dtHeader = DBLayer.SelectHeader(ds)
-            dtLayer = DBLayer.SelectLayerWithoutData(ds, FilterDwgName)
+            dtLayer = DBLayer.SelectLayerWithoutData(ds, dwgFilter)
         Else
             dtHeader = DBLayer.SelectHeader(ds, userId)
-            dtLayer = DBLayer.SelectLayerWithoutData(ds, userId, FilterDwgName)
+            dtLayer = DBLayer.SelectLayerWithoutData(ds, userId, dwgFilter)
         End If
 
         ' Keeps only headers that have at least one layer row. Delete only marks a row;

@@ -252,10 +252,15 @@ Namespace ISH.WinForms
             Return True
         End Function
 
-        ''' <summary>Columns that size to their displayed cells follow the rows shown.</summary>
+        ''' <summary>
+        ''' Columns that size to their displayed cells follow the rows shown. They are measured here,
+        ''' over the visible rows, because Mono's own sizing, which also runs on every layout, counts
+        ''' hidden rows against the rows shown.
+        ''' </summary>
         Friend Sub ResizeColumns()
             For Each column As DataGridViewColumn In Columns
-                If column.InheritedAutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells Then AutoResizeColumn(column.Index, DataGridViewAutoSizeColumnMode.DisplayedCells)
+                If column.InheritedAutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells Then column.Width = Math.Max(column.MinimumWidth,
+                    Rows.Cast(Of DataGridViewRow)().Where(Function(r) r.Visible).Select(Function(r) r.Cells(column.Index).PreferredSize.Width).DefaultIfEmpty().Max())
             Next
         End Sub
 
@@ -265,6 +270,11 @@ Namespace ISH.WinForms
                 UpdateVisibility(child)
             Next
             Invalidate()
+        End Sub
+
+        Protected Overrides Sub OnLayout(e As LayoutEventArgs)
+            MyBase.OnLayout(e)
+            ResizeColumns()
         End Sub
 
         Private Sub Toggle(node As TreeGridNode)

@@ -119,7 +119,7 @@ Public Class UcMarkupTreeTests
     End Sub
 
     <Fact>
-    Public Sub CurrentPlanFilter_KeepsHeadersWithALayerOfThatDrawing()
+    Public Sub CurrentPlanFilter_KeepsHeadersWithALayerOfThatDrawing_AndOffListsAllTheirDrawings()
         Dim early As New ucMarkupTree With {.FilterDwgName = "/plans/OG.dwg"}
         Assert.Equal(0, early.TreeView.Nodes.Count)
 
@@ -129,6 +129,7 @@ Public Class UcMarkupTreeTests
         Assert.Equal({"/plans/OG.dwg"}, Texts(tree.TreeView.Nodes(0).Nodes))
         Child(Of CheckBox)(tree, "chkFilterCurrentPlan").Checked = False
         Assert.Equal({"Keller", "Umbau EG"}, Descriptions(tree))
+        Assert.Equal({EgDwg, "/plans/OG.dwg"}, Texts(tree.TreeView.Nodes(1).Nodes))
     End Sub
 
     <Fact>
