@@ -64,6 +64,7 @@ Public Class DBLayer
         insertMan.AddDataParameter("CRUID", userId)
         insertMan.AddDataParameter("CHDAT", Now)
         insertMan.AddDataParameter("CHUID", userId)
+        insertMan.AddDataParameter("FILTER_GEWERK_ID", filterGewerkID)
         insertMan.PerformInsert()
     End Sub
     Public Shared Sub UpdateHeaderState(ByVal ds As ISHDataSource, ByVal uid As Guid, ByVal state As String, ByVal userId As Integer)
@@ -565,7 +566,7 @@ Public Class DBLayer
         Dim node As ISHGraphNode = base.AttachedObjects
         For Each key As String In node.ThemeFieldValColl.AllKeys
 
-            strAttr &= key & ":" & node.ThemeFieldValColl(key) & "\n"
+            strAttr &= key & ":" & node.ThemeFieldValColl(key) & vbLf
         Next
 
         Dim insertMan As BLL.InsertUpateManager = New BLL.InsertUpateManager(ds, tableName)

@@ -196,6 +196,11 @@ Public Class Markup
         If Not changesExists Then
             result = MsgBox("Es sind keine Markierungen oder Änderungen vorhanden." & vbNewLine & "Wollen Sie den Markupvorgang abbrechen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Markup abbrechen...")
         End If
+        ' No keeps the session running.
+        If result = MsgBoxResult.No Then
+            m_MarkupActive = True
+            ITR_MarkupActive(True)
+        End If
 
         ' result stays Ignore whenever changes exist, so the dialog only appears, and Yes is
         ' only possible, when nothing was saved.
@@ -218,14 +223,14 @@ Public Class Markup
     End Sub
 
     ''' <summary>
-    ''' Nothing is removed or reloaded unless changes were recorded. Objects whose
-    ''' MarkupElementId matches any layer UID of this header are removed. Then the session layer
-    ''' is dropped, the released state of the header is reapplied, and its OPEN rows are
-    ''' deleted.
+    ''' Nothing is removed or reloaded unless changes, new items or drawings on the session layer
+    ''' were recorded. Objects whose MarkupElementId matches any layer UID of this header are
+    ''' removed. Then the session layer is dropped, the released state of the header is
+    ''' reapplied, and its OPEN rows are deleted.
     ''' </summary>
     Public Sub CancelMarkup(headerUid As Guid, listNotFound As List(Of String))
         'Alle Changes des current Layers stornieren und aus Doc entfernen
-        If m_Changes.Count > 0 Then
+        If m_Changes.Count > 0 OrElse m_NewItems.Count > 0 OrElse DBLayer.SerializeLayerData(m_CurrentLayer, m_GraphDoc) IsNot Nothing Then
             Dim graphdoc = XMLDoc.CurrentXMLDoc.GraphDoc
             Dim dwgName = XMLDoc.CurrentXMLDoc.DWGPath
             Dim dwfName As String = DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath)
@@ -282,7 +287,7 @@ Public Class Markup
         End If
         m_MarkupGUID = headerUid
         Dim dt = DBLayer.SelectHeader(m_ds, headerUid)
-        m_GewerkIdFilter = Nothing
+        m_GewerkIdFilter = If(dt.Rows.Count > 0, TryCast(dt.Rows(0)("FILTER_GEWERK_ID"), String), Nothing)
         ReloadOrCreateMarkupForCurrentDrawing(headerUid, listNotFound)
 
         SetElementReadOnlyState(False)
@@ -301,6 +306,7 @@ Public Class Markup
             m_CurrentLayer = CType(list(0), ISHLayer)
             m_CurrentLayerGUID = CType(dt.Rows(0)("UID"), Guid)
             graphDoc.LayerManager.Layers.Add(list(0), m_CurrentLayer.Name)
+            graphDoc.LayerManager.SetCurrentLayer(m_CurrentLayer.Name)
             For i = 1 To list.Count - 1
                 Dim tBase As ISHGBase = CType(list(i), ISHGBase)
                 tBase.SuspendAE()
@@ -730,8 +736,9 @@ Public Class Markup
                     If IsNewItem(CType(item, ISHGBase)) Then
                         Dim newItem = GetNewItem(CType(item, ISHGBase))
                         ' Only items that already got an ID have a database row to delete.
-                        ' Items without an ID stay in m_NewItems.
-                        If newItem.ID <> Guid.Empty Then
+                        ' Items without an ID stay in m_NewItems. An attribute of a new item
+                        ' finds no item here, and its item stays.
+                        If newItem IsNot Nothing AndAlso newItem.ID <> Guid.Empty Then
                             DBLayer.DeleteMarkupItemLayer(m_ds, newItem.ID)
                             m_NewItems.Remove(newItem)
                         End If

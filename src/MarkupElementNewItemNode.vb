@@ -64,7 +64,7 @@ Public Class MarkupElementNewItemNode
             Return "Neues Element: " & Me.m_NewItem.GraphObject.BlockName
         Else
 
-            Return "unbekannt (" & change.GetType.ToString & ")"
+            Return "unbekannt (" & GetType(MarkupNewItem).ToString & ")"
         End If
 
     End Function

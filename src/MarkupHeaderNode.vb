@@ -57,7 +57,7 @@ Public Class MarkupHeaderNode
             Return m_Row("CRDAT".ToUpper)
         End Get
     End Property
-    Public ReadOnly Property CRUid As DateTime
+    Public ReadOnly Property CRUid As Integer
         Get
             Return m_Row("CRUID".ToUpper)
         End Get
@@ -70,11 +70,11 @@ Public Class MarkupHeaderNode
             m_Row.Item("CHDAT".ToUpper) = value
         End Set
     End Property
-    Public Property CHUid As DateTime
+    Public Property CHUid As Integer
         Get
             Return m_Row("CHUID".ToUpper)
         End Get
-        Set(ByVal value As DateTime)
+        Set(ByVal value As Integer)
             m_Row.Item("CHUID".ToUpper) = value
         End Set
     End Property

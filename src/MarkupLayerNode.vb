@@ -84,7 +84,7 @@ Public Class MarkupLayerNode
             Return m_Row("CRDAT".ToUpper)
         End Get
     End Property
-    Public ReadOnly Property CRUid As DateTime
+    Public ReadOnly Property CRUid As Integer
         Get
             Return m_Row("CRUID".ToUpper)
         End Get
@@ -97,11 +97,11 @@ Public Class MarkupLayerNode
             m_Row.Item("CHDAT") = value
         End Set
     End Property
-    Public Property CHUid As DateTime
+    Public Property CHUid As Integer
         Get
             Return m_Row("CHUID".ToUpper)
         End Get
-        Set(ByVal value As DateTime)
+        Set(ByVal value As Integer)
             m_Row.Item("CHUID") = value
         End Set
     End Property

@@ -62,34 +62,37 @@ Public Class MarkupPalette
 
     Public Function LoadPalettsAsync() As Task(Of Boolean)
         Return Task.Run(Function()
-                            ' Cleared first so a reload does not duplicate palettes.
-                            m_Paletts.Clear()
-                            m_PalettsItems.Clear()
-                            ' A missing folder gives empty palettes, not an error.
-                            If Not Directory.Exists(SymbolsRootPath) Then Return True
-                            Dim files() As String = Directory.GetFiles(SymbolsRootPath, "*.dwf", SearchOption.AllDirectories)
-                            ' Sorted so palettes and items come in path order.
-                            Array.Sort(files)
-                            For Each file As String In files
-                                Dim doc = XMLDoc.LoadFromXmlAsTemplate(file)
-                                Dim dwfFilename As String = Path.GetFileName(file)
-                                ' The palette name is the folder relative to the root, for example
-                                ' root "C:\Sym" and file "C:\Sym\Elektro\a.dwf" give Substring(6,
-                                ' 20 - 5 - 6 - 1 = 8) = "\Elektro", which becomes "Elektro". The
-                                ' root must not end with a backslash, or a file in the root gives
-                                ' length -1.
-                                Dim name As String = file.Substring(SymbolsRootPath.Length, file.Length - dwfFilename.Length - SymbolsRootPath.Length - 1).TrimStart("\"c, "/"c)
-                                ' Files directly in the root (length 0) go to the "Allgemein"
-                                ' palette.
-                                If name = String.Empty Then name = "Allgemein"
-                                If Not m_Paletts.ContainsKey(name) Then
-                                    m_Paletts.Add(name, New List(Of XMLDoc))
-                                    m_PalettsItems.Add(name, New List(Of PaletteItem))
-                                End If
-                                m_Paletts(name).Add(doc)
+                            ' Lookups wait while the palettes are cleared and filled.
+                            SyncLock m_Paletts
+                                ' Cleared first so a reload does not duplicate palettes.
+                                m_Paletts.Clear()
+                                m_PalettsItems.Clear()
+                                ' A missing folder gives empty palettes, not an error.
+                                If Not Directory.Exists(SymbolsRootPath) Then Return True
+                                Dim files() As String = Directory.GetFiles(SymbolsRootPath, "*.dwf", SearchOption.AllDirectories)
+                                ' Sorted so palettes and items come in path order.
+                                Array.Sort(files)
+                                For Each file As String In files
+                                    Dim doc = XMLDoc.LoadFromXmlAsTemplate(file)
+                                    Dim dwfFilename As String = Path.GetFileName(file)
+                                    ' The palette name is the folder relative to the root, for example
+                                    ' root "C:\Sym" and file "C:\Sym\Elektro\a.dwf" give Substring(6,
+                                    ' 20 - 5 - 6 - 1 = 8) = "\Elektro", which becomes "Elektro". The
+                                    ' root must not end with a backslash, or a file in the root gives
+                                    ' length -1.
+                                    Dim name As String = file.Substring(SymbolsRootPath.Length, file.Length - dwfFilename.Length - SymbolsRootPath.Length - 1).TrimStart("\"c, "/"c)
+                                    ' Files directly in the root (length 0) go to the "Allgemein"
+                                    ' palette.
+                                    If name = String.Empty Then name = "Allgemein"
+                                    If Not m_Paletts.ContainsKey(name) Then
+                                        m_Paletts.Add(name, New List(Of XMLDoc))
+                                        m_PalettsItems.Add(name, New List(Of PaletteItem))
+                                    End If
+                                    m_Paletts(name).Add(doc)
 
-                                LoadPaletteItems(doc, m_PalettsItems(name), name)
-                            Next
+                                    LoadPaletteItems(doc, m_PalettsItems(name), name)
+                                Next
+                            End SyncLock
                             Return True
                         End Function)
     End Function
@@ -235,6 +238,7 @@ Public Class MarkupPalette
                 m_CommandExecuted = True
             End With
         Else
+            m_CallBack = Nothing
             ISH.LogHandler.ShowWarn(GetType(MarkupPalette), "Elemente kann nicht gezeichnet werden - kein aktiver Markupvorgang vorhanden.", New Exception())
         End If
     End Sub
@@ -326,27 +330,30 @@ Public Class MarkupPalette
                         item.ScaleY = CType(paletItem.Item, ISHGGroupInstance).ScaleY
                         item.Attributes = CType(paletItem.Item, ISHGGroupInstance).Attributes
 
-                        ' The theme is copied from the palette document when the main document
-                        ' lacks it.
-                        If Not XMLDoc.MainXMLDoc.Themes.ContainsKey(CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme) Then
-                            Dim themeTmp = CType(paletItem.Item.AttachedObjects, ISHGraphNode)
-                            XMLDoc.MainXMLDoc.Themes.Add(paletItem.XMLDoc.Themes(themeTmp.ImportedTheme), themeTmp.ImportedTheme)
-                        End If
+                        ' A symbol without a theme node is placed without one.
+                        If theme IsNot Nothing Then
+                            ' The theme is copied from the palette document when the main document
+                            ' lacks it.
+                            If Not XMLDoc.MainXMLDoc.Themes.ContainsKey(CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme) Then
+                                Dim themeTmp = CType(paletItem.Item.AttachedObjects, ISHGraphNode)
+                                XMLDoc.MainXMLDoc.Themes.Add(paletItem.XMLDoc.Themes(themeTmp.ImportedTheme), themeTmp.ImportedTheme)
+                            End If
 
-                        ' A new node is made so the placed item does not share the palette item's
-                        ' node.
-                        Dim ntheme = New ISHGraphNode
-                        ntheme.ThemeStr = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme
-                        ntheme.ImportedTheme = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme
-                        ntheme.ImportedValues = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedValues
-                        item.AttachedObjects = ntheme
+                            ' A new node is made so the placed item does not share the palette item's
+                            ' node.
+                            Dim ntheme = New ISHGraphNode
+                            ntheme.ThemeStr = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme
+                            ntheme.ImportedTheme = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme
+                            ntheme.ImportedValues = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedValues
+                            item.AttachedObjects = ntheme
+                        End If
 
                         ' Item auswählen.
                         item.SelectMe(False)
 
                         item.IsReadonly = False
 
-                        Dim newItem = New MarkupNewItem(item, newDef, CType(CType(e.CommandArgs, Object())(1), String), CType(item.AttachedObjects, ISHGraphNode).Theme)
+                        Dim newItem = New MarkupNewItem(item, newDef, CType(CType(e.CommandArgs, Object())(1), String), CType(item.AttachedObjects, ISHGraphNode)?.Theme)
                         Markup.Instance.AddNewItem(newItem)
                         Markup.Instance.PublishChanges(newItem.GraphObject)
                         ' Cleared so later commits from other commands are ignored.
@@ -358,6 +365,7 @@ Public Class MarkupPalette
                 End Select
             ElseIf e.RealCommandText = ISHGDocument.DrawCommands.Abort AndAlso m_CommandExecuted Then
                 m_CommandExecuted = False
+                m_CallBack = Nothing
             End If
 
         Catch ex As Exception
@@ -372,19 +380,21 @@ Public Class MarkupPalette
     Public Function GetPaletItemBySymbolName(ByVal symbolName As String) As PaletteItem
         Dim paletItem As PaletteItem = Nothing
 
-        If Not PalettsItems Is Nothing Then
-            For Each itemList In PalettsItems
-                If Not itemList.Value Is Nothing AndAlso itemList.Value.Count > 0 Then
-                    For Each item In itemList.Value
-                        If Not item Is Nothing AndAlso Not item.Item Is Nothing AndAlso
-                            item.Item.BlockName.ToLower = symbolName.ToLower Then
-                            paletItem = item
-                            Exit For
-                        End If
-                    Next
-                End If
-            Next
-        End If
+        SyncLock m_Paletts
+            If Not PalettsItems Is Nothing Then
+                For Each itemList In PalettsItems
+                    If Not itemList.Value Is Nothing AndAlso itemList.Value.Count > 0 Then
+                        For Each item In itemList.Value
+                            If Not item Is Nothing AndAlso Not item.Item Is Nothing AndAlso
+                                item.Item.BlockName.ToLower = symbolName.ToLower Then
+                                paletItem = item
+                                Exit For
+                            End If
+                        Next
+                    End If
+                Next
+            End If
+        End SyncLock
         Return paletItem
     End Function
 

@@ -8,7 +8,8 @@ CREATE TABLE RKV.T_MARKUP_HEADER (
     CRDAT datetime NULL,
     CRUID int NULL,
     CHDAT datetime NULL,
-    CHUID int NULL
+    CHUID int NULL,
+    FILTER_GEWERK_ID nvarchar(50) NULL
 );
 
 CREATE TABLE RKV.T_MARKUP_LAYER (

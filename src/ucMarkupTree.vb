@@ -632,8 +632,14 @@ Public Class ucMarkupTree
         LoadView(Utilites.Info.UserName, Process.GetCurrentProcess.ProcessName)
     End Sub
 
-    Private Sub tgvMarkup_ColumnDividerWidthChanged(sender As Object, e As DataGridViewColumnEventArgs) Handles tgvMarkup.ColumnDividerWidthChanged
-        SaveView()
+    ''' <summary>
+    ''' Saves the resized column once a data source is set; the designer sets widths before that,
+    ''' and the first BuildTree sizes the tree column before LoadView reads the saved widths.
+    ''' </summary>
+    Private Sub tgvMarkup_ColumnWidthChanged(sender As Object, e As DataGridViewColumnEventArgs) Handles tgvMarkup.ColumnWidthChanged
+        If m_ds IsNot Nothing Then
+            DBLayer.InsertUpdateView(m_ds, Utilites.Info.UserName, Process.GetCurrentProcess.ProcessName, e.Column.Name, "Width", e.Column.Width)
+        End If
     End Sub
 
     ''' <summary>

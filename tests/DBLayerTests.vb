@@ -64,7 +64,7 @@ Public Class DBLayerTests
         Assert.Equal({"MARKUP_ELEMENTID:" & ids("icon").ToString(), "MARKUP_ELEMENTID:" & ids("script").ToString(), "MARKUP_ELEMENTID:" & ids("inst").ToString()}, Rows(points, "METADATA"))
         Assert.Equal({"1", "2", "1"}, Rows(points, "SCALE_X"))
         Assert.Equal("AMUSTER", points.Rows(0)("UPDATE_USER"))
-        Assert.Equal("NR:icon\n", points.Rows(0)("ATTRIBUTES"))
+        Assert.Equal("NR:icon" & vbLf, points.Rows(0)("ATTRIBUTES"))
         Dim areas = ds.RunQuery("SELECT * FROM RKV.T_ITEMS_AREA")
         Assert.Equal({"12.5"}, Rows(areas, "AREA"))
         Assert.Equal({"MARKUP_ELEMENTID:" & ids("area").ToString()}, Rows(areas, "METADATA"))

@@ -102,6 +102,11 @@ Public Class MarkupPaletteTests
         m_Palette.DrawItem(item)
         doc.GraphDoc.RaiseCommand("SymbolBlock", "Abort", Nothing, Nothing)
         Assert.Same(definition, doc.GraphDoc.GeomGroupDefinitions("SCHALTER"))
+
+        Dim withoutNode = m_Palette.PalettsItems("Allgemein")(0)
+        withoutNode.Item.AttachedObjects = Nothing
+        m_Palette.DrawItem(withoutNode)
+        Assert.Same(doc.GraphDoc.PlaceSymbol(1, 1), Markup.Instance.NewItems.Last().GraphObject)
     End Sub
 
     <Fact>

@@ -148,6 +148,11 @@ Public Class MarkupSessionTests
 
         doc.GraphDoc.RaiseCommand("BeforeDelete", "Commit", New ArrayList From {s2, copied}, Nothing)
         Assert.Empty(Stored(h, "IS_NEW"))
+        Dim door = Instance("G1_Kopie", "TUER", 12, 12)
+        doc.GraphDoc.RaiseCommand("Copy", "Commit", New ArrayList From {door}, Nothing)
+        doc.GraphDoc.RaiseCommand("BeforeDelete", "Commit", New ArrayList From {door.Attributes(0)}, Nothing)
+        Assert.Same(door, Markup.Instance.NewItems.Single().GraphObject)
+        Assert.Single(Stored(h, "IS_NEW"))
         Assert.True(Stored(h, "IS_CHANGE").Cast(Of MarkupChange)().Last().IsDeleted)
         Assert.False(doc.GraphDoc.GraphObjects.ContainsKey("S2"))
 
@@ -190,6 +195,8 @@ Public Class MarkupSessionTests
         Assert.Equal("ISH", doc.GraphDoc.LayerManager.CurrentLayer.Name)
 
         doc = OpenDrawing()
+        Dim report As New ThemeReport()
+        PlugInManager.Instance.ThemeReports.Add(report)
         Markup.Instance.CreateMarkup(doc, "Leer")
         layer = Markup.Instance.CurrentLayer
         question = AnswerDialog(DialogResult.No)
@@ -198,6 +205,8 @@ Public Class MarkupSessionTests
         Assert.Equal({"OPEN"}, States(Markup.Instance.MarkupGUID))
         Assert.False(layer.Locked)
         Assert.Same(layer, doc.GraphDoc.LayerManager.CurrentLayer)
+        Assert.True(Markup.Instance.MarkupActive)
+        Assert.False(report.IsReadOnly)
     End Sub
 
     ''' <summary>
@@ -227,6 +236,7 @@ Public Class MarkupSessionTests
         Assert.True(Markup.Instance.MarkupActive)
         Assert.Equal(reopened.Item2, Markup.Instance.MarkupGUID)
         Assert.Same(doc.GraphDoc.LayerManager.GetLayer(Element(Of ISHGBase)(doc, "M1").LayerName), Markup.Instance.CurrentLayer)
+        Assert.Same(Markup.Instance.CurrentLayer, doc.GraphDoc.LayerManager.CurrentLayer)
         Assert.Equal({"S2_Kopie"}, Markup.Instance.NewItems.Select(Function(i) i.GraphObject.Name))
         Assert.Equal({"S1", "S2"}, Markup.Instance.Changes.Select(Function(c) c.GraphObject.Name))
         Assert.Equal(4.0, Element(Of ISHGBase)(doc, "S1").Y)
@@ -250,6 +260,15 @@ Public Class MarkupSessionTests
         Assert.Equal({"RELEASED"}, States(h))
         Assert.Equal({"S1"}, Stored(h, "IS_CHANGE").Cast(Of MarkupChange)().Select(Function(c) c.GraphObject.Name))
         Assert.Equal(4.0, Element(Of ISHGBase)(doc, "S1").Y)
+
+        doc = OpenDrawing()
+        Markup.Instance.CreateMarkup(doc, "Nur Neues")
+        h = Markup.Instance.MarkupGUID
+        Draw(doc, "M2")
+        Copy(doc, Element(Of ISHGBase)(doc, "S2"), "S2_Kopie3")
+        Markup.Instance.CancelMarkup(h, New List(Of String))
+        Assert.False(doc.GraphDoc.GraphObjects.ContainsKey("M2") OrElse doc.GraphDoc.GraphObjects.ContainsKey("S2_Kopie3"))
+        Assert.Empty(DBLayer.SelectLayer(m_ds, h).Rows)
     End Sub
 
     <Fact>

@@ -179,6 +179,8 @@ Public Class UcMarkupTreeTests
         Assert.Same(grid.Nodes(1), tree.SelectedTreeNode)
 
         grid.Columns("colRemark").Width = 140
+        Dim saved = DBLayer.SelectView(m_ds, Utilites.Info.UserName, Process.GetCurrentProcess().ProcessName)
+        Assert.Equal("140", saved.Select("Spaltenname = 'colRemark'").Single()("Value").ToString())
         tree.SaveView("amuster", "host")
         grid.Columns("colRemark").Width = 60
         tree.LoadView("amuster", "host")
