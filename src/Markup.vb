@@ -204,7 +204,7 @@ Public Class Markup
 
         ' result stays Ignore whenever changes exist, so the dialog only appears, and Yes is
         ' only possible, when nothing was saved.
-        If result = CType(MsgBoxResult.Yes, MsgBoxResult) Or changesExists Then
+        If result = MsgBoxResult.Yes Or changesExists Then
             If m_Eigenschaften IsNot Nothing Then
                 m_Eigenschaften.IsMarkupActive = False
             End If
@@ -217,7 +217,7 @@ Public Class Markup
             DBLayer.UpdateHeaderState(m_ds, m_MarkupGUID, "RELEASED", CInt(UserID))
             DBLayer.UpdateLayerStateByHeaderUid(m_ds, m_MarkupGUID, "RELEASED", CInt(UserID))
         End If
-        If Not changesExists AndAlso result = CType(MsgBoxResult.Yes, MsgBoxResult) Then
+        If Not changesExists AndAlso result = MsgBoxResult.Yes Then
             DBLayer.UpdateHeaderState(m_ds, m_MarkupGUID, "ABORTED", CInt(UserID))
         End If
     End Sub
@@ -232,8 +232,6 @@ Public Class Markup
         'Alle Changes des current Layers stornieren und aus Doc entfernen
         If m_Changes.Count > 0 OrElse m_NewItems.Count > 0 OrElse DBLayer.SerializeLayerData(m_CurrentLayer, m_GraphDoc) IsNot Nothing Then
             Dim graphdoc = XMLDoc.CurrentXMLDoc.GraphDoc
-            Dim dwgName = XMLDoc.CurrentXMLDoc.DWGPath
-            Dim dwfName As String = DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath)
             Dim dt = DBLayer.SelectLayer(m_ds, headerUid)
             ' If dt is Nothing, the nullable comparison yields Nothing and the block is
             ' skipped.
@@ -257,7 +255,7 @@ Public Class Markup
             LoadReleasedNewItems(headerUid)
             LoadReleasedChanges(headerUid, listNotFound)
             'Alle OPEN-Changes in DB löschen
-            DBLayer.DeleteMarkupItemLayer(m_ds, headerUid, "OPEN".ToString())
+            DBLayer.DeleteMarkupItemLayer(m_ds, headerUid, "OPEN")
         End If
 
         'Markup deaktivieren
@@ -280,7 +278,6 @@ Public Class Markup
     End Sub
 
     Public Sub ReOpenMarkup(headerUid As Guid, listNotFound As List(Of String))
-        Dim graphDoc As ISHGDocument = XMLDoc.CurrentXMLDoc.GraphDoc
         m_MarkupActive = True
         If m_Eigenschaften IsNot Nothing Then
             m_Eigenschaften.IsMarkupActive = True
@@ -342,7 +339,7 @@ Public Class Markup
     Private Sub SetElementReadOnlyState([readOnly] As Boolean)
         ' Applies to every icon and group instance in the document, including objects from
         ' released markups, which the load routines set to read-only.
-        Dim listBase = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of Object).Select(Function(tBase) CType(tBase, ISHGBase)).Select(Function(tBase) CType(tBase, ISHGBase)).Where(Function(tBase) TypeOf tBase Is ISHGIcon OrElse TypeOf tBase Is ISHGGroupInstance)
+        Dim listBase = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of Object).Select(Function(tBase) CType(tBase, ISHGBase)).Where(Function(tBase) TypeOf tBase Is ISHGIcon OrElse TypeOf tBase Is ISHGGroupInstance)
         For Each base In listBase.ToList()
             base.IsReadonly = [readOnly]
         Next
@@ -433,7 +430,7 @@ Public Class Markup
             If Not Change.IsDeleted AndAlso base1 Is Nothing AndAlso listNotFound IsNot Nothing Then
                 If Change.GraphObject?.GraphObjectType = GraphObjectType.enuIshGraphGroup Then
                 Else
-                    listNotFound.Add($"Element wurde nicht in Plan gefunden - Handle: {Change.GraphObject.AcadHandle}, LayerName: {Change.GraphObject.AcadLayer}, BlockName: {Change.GraphObject.BlockName}, Elementname: {Change.GraphObject.Name.ToString()}, ID: {Change.ID.ToString()}")
+                    listNotFound.Add($"Element wurde nicht in Plan gefunden - Handle: {Change.GraphObject.AcadHandle}, LayerName: {Change.GraphObject.AcadLayer}, BlockName: {Change.GraphObject.BlockName}, Elementname: {Change.GraphObject.Name}, ID: {Change.ID}")
                 End If
             End If
         End If
@@ -444,13 +441,13 @@ Public Class Markup
                 Dim themefields As ThemeFieldValCollection = CType(base1.AttachedObjects, ISHGraphNode).ThemeFieldValColl
                 themefields(Change.PropertyName) = CStr(Change.NewValue)
             ElseIf Change.NewPosition IsNot Nothing Then
-                DirectCast(base1, ISHPoint).X = Change.NewPosition.X
-                DirectCast(base1, ISHPoint).Y = Change.NewPosition.Y
-                DirectCast(base1, ISHPoint).Z = Change.NewPosition.Z
+                base1.X = Change.NewPosition.X
+                base1.Y = Change.NewPosition.Y
+                base1.Z = Change.NewPosition.Z
                 ' A move also applies the stored rotation.
-                DirectCast(base1, ISHPoint).Rotation = Change.NewRotation
+                base1.Rotation = Change.NewRotation
             ElseIf Change.OldRotation <> Change.NewRotation Then
-                DirectCast(base1, ISHPoint).Rotation = Change.NewRotation
+                base1.Rotation = Change.NewRotation
             ElseIf Change.IsDeleted Then
                 Doc.GraphObjects.Remove(base1.Name)
             ElseIf Change.GraphObject IsNot Nothing Then
@@ -511,7 +508,7 @@ Public Class Markup
         If dwgName = String.Empty Then
             ' Fallback when the drawing has no DWG path: the name is looked up from the first
             ' element with GewerkID 49.
-            Dim listBase = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of Object).Select(Function(base) CType(base, ISHGBase)).Select(Function(base) CType(base, ISHGBase)).Where(Function(base) base.GewerkID = 49).Take(1)
+            Dim listBase = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of Object).Select(Function(base) CType(base, ISHGBase)).Where(Function(base) base.GewerkID = 49).Take(1)
             If listBase IsNot Nothing AndAlso listBase.Count > 0 Then
                 dwgName = DBLayer.SelectDwgNameFromItemsArea(m_ds, listBase(0).RKVId, listBase(0).GewerkID)
             End If
@@ -669,7 +666,7 @@ Public Class Markup
                 If TypeOf e.CommandObj Is ArrayList Then
                     Dim lst = CType(e.CommandObj, ArrayList)
                     For Each item As ISHGBase In lst
-                        Dim theme = CType(Nothing, ISHTheme)
+                        Dim theme As ISHTheme = Nothing
                         Dim dwgName = XMLDoc.CurrentXMLDoc.DWGPath
                         If item.AttachedObjects IsNot Nothing AndAlso TypeOf item.AttachedObjects Is ISHGraphNode Then
                             theme = CType(item.AttachedObjects, ISHGraphNode).Theme
@@ -678,8 +675,8 @@ Public Class Markup
                         If item.GraphObjectType = GraphObjectType.enuIshGraphGroupInstance Then
                             Dim inst = CType(item, ISHGGroupInstance)
                             Dim def As ISHGGroupDefinition = Nothing
-                            If CType(inst, ISHGBase).Document IsNot Nothing AndAlso CType(inst, ISHGBase).Document.GeomGroupDefinitions.ContainsKey(CType(inst, ISHGBase).BlockName) Then
-                                def = CType(CType(inst, ISHGBase).Document.GeomGroupDefinitions(CType(inst, ISHGBase).BlockName), ISHGGroupDefinition)
+                            If inst.Document IsNot Nothing AndAlso inst.Document.GeomGroupDefinitions.ContainsKey(inst.BlockName) Then
+                                def = CType(inst.Document.GeomGroupDefinitions(inst.BlockName), ISHGGroupDefinition)
                             End If
                             Dim newItem = New MarkupNewItem(inst, def, dwgName, theme)
                             Instance.AddNewItem(newItem)
@@ -693,7 +690,7 @@ Public Class Markup
                     Next
                 End If
             ElseIf e.CommandObj IsNot Nothing AndAlso TypeOf e.CommandObj Is ISHGBase AndAlso IsNewItem(CType(e.CommandObj, ISHGBase)) Then
-            ElseIf TypeOf e.CommandObj Is ISHGBase AndAlso TypeOf e.CommandObj Is ISHGBase AndAlso Not AllowGewerkIdChange(CStr(CType(e.CommandObj, ISHGBase).GewerkID)) Then
+            ElseIf TypeOf e.CommandObj Is ISHGBase AndAlso Not AllowGewerkIdChange(CStr(CType(e.CommandObj, ISHGBase).GewerkID)) Then
             ElseIf e.CommandText = "GripPointMove" AndAlso e.RealCommandText = "Commit" Then
                 If TypeOf e.CommandObj Is ISHGIcon OrElse TypeOf e.CommandObj Is ISHGGroupInstance Then
                     Dim item As ISHGBase = CType(e.CommandObj, ISHGBase)
@@ -702,12 +699,12 @@ Public Class Markup
                     If TypeOf e.CommandObj Is ISHGGroupInstance AndAlso TypeOf CType(CType(e.CommandArgs, Object())(0), ISHGGripPoint).Tag Is ISHGAttribute Then
                         item = CType(CType(CType(e.CommandArgs, Object())(0), ISHGGripPoint).Tag, ISHGBase)
                     End If
-                    Dim newPos As New ISHPoint(CType(item, ISHPoint).X, CType(item, ISHPoint).Y, CType(item, ISHPoint).Z, CType(item, ISHPoint).Rotation)
+                    Dim newPos As New ISHPoint(item.X, item.Y, item.Z, item.Rotation)
                     Dim c = New MarkupChange(item, Nothing, Nothing, Nothing, m_OldPos, newPos)
                     ' Both angles are set to the current rotation, so a move never records a
                     ' rotation difference of its own.
-                    c.OldRotation = DirectCast(item, ISHPoint).Rotation
-                    c.NewRotation = DirectCast(item, ISHPoint).Rotation
+                    c.OldRotation = item.Rotation
+                    c.NewRotation = item.Rotation
                     AddChange(c)
                 End If
             ElseIf e.CommandText = ISHGDocument.DrawCommands.Abort AndAlso e.RealCommandText = ISHGDocument.DrawCommands.GripPointMove Then
@@ -717,18 +714,18 @@ Public Class Markup
                     ' m_OldPos is captured here and consumed by the next GripPointMove commit.
                     ' Only X and Y are taken. An attribute grip stores the attribute's
                     ' position, not its block's.
-                    m_OldPos = New ISHPoint(CType(att, ISHPoint).X, CType(att, ISHPoint).Y)
+                    m_OldPos = New ISHPoint(att.X, att.Y)
                 Else
-                    m_OldPos = New ISHPoint(CType(item, ISHPoint).X, CType(item, ISHPoint).Y)
+                    m_OldPos = New ISHPoint(item.X, item.Y)
                 End If
             ElseIf e.RealCommandText = ISHGDocument.DrawCommands.Commit AndAlso e.CommandText = ISHGDocument.DrawCommands.Rotate Then
                 Dim item As ISHGBase = CType(e.CommandObj, ISHGBase)
                 Dim change = New MarkupChange(item)
-                change.NewRotation = DirectCast(item, ISHPoint).Rotation
+                change.NewRotation = item.Rotation
                 ' The old angle is derived from the current one minus the delta passed in
                 ' CommandArgs(0). For example, a rotation now at 90 with an argument of 30 was
                 ' at 60 before.
-                change.OldRotation = DirectCast(item, ISHPoint).Rotation - CDbl(CType(e.CommandArgs, Object())(0))
+                change.OldRotation = item.Rotation - CDbl(CType(e.CommandArgs, Object())(0))
                 AddChange(change)
             ElseIf e.RealCommandText = ISHGDocument.DrawCommands.Commit AndAlso e.CommandText = ISHGDocument.DrawCommands.BeforeDelete Then
                 Dim lst = CType(e.CommandObj, ArrayList)
