@@ -74,11 +74,11 @@ Public Class DBLayer
 
         If (Not dtHeader Is Nothing AndAlso dtHeader.Rows.Count > 0) Then
 
-            If ((dtHeader.Rows(0)("STATE")) = "FIXED") Then
+            If ((dtHeader.Rows(0)("STATE")) = MarkupStates.Fixed) Then
                 UnFixMarkup(ds, uid, userId)
             End If
 
-            If (state = "FIXED") Then
+            If (state = MarkupStates.Fixed) Then
                 FixMarkup(ds, uid, userId)
             End If
 

@@ -177,7 +177,7 @@ Public Class Markup
         m_GewerkIdFilter = gewerkIdFilter
         ' The header row is written with state OPEN before anything else. CInt requires a
         ' numeric UserID.
-        DBLayer.InsertHeader(m_ds, m_MarkupGUID, description, UserName, Info.UserName, CInt(UserID), "OPEN", gewerkIdFilter)
+        DBLayer.InsertHeader(m_ds, m_MarkupGUID, description, UserName, Info.UserName, CInt(UserID), MarkupStates.Open, gewerkIdFilter)
         SetElementReadOnlyState(False)
         '** Interaktionsreportgenerator **
         'Alle Themen sichtbar und editierbar machen
@@ -214,11 +214,11 @@ Public Class Markup
         End If
 
         If changesExists Then
-            DBLayer.UpdateHeaderState(m_ds, m_MarkupGUID, "RELEASED", CInt(UserID))
-            DBLayer.UpdateLayerStateByHeaderUid(m_ds, m_MarkupGUID, "RELEASED", CInt(UserID))
+            DBLayer.UpdateHeaderState(m_ds, m_MarkupGUID, MarkupStates.Released, CInt(UserID))
+            DBLayer.UpdateLayerStateByHeaderUid(m_ds, m_MarkupGUID, MarkupStates.Released, CInt(UserID))
         End If
         If Not changesExists AndAlso result = MsgBoxResult.Yes Then
-            DBLayer.UpdateHeaderState(m_ds, m_MarkupGUID, "ABORTED", CInt(UserID))
+            DBLayer.UpdateHeaderState(m_ds, m_MarkupGUID, MarkupStates.Aborted, CInt(UserID))
         End If
     End Sub
 
@@ -255,7 +255,7 @@ Public Class Markup
             LoadReleasedNewItems(headerUid)
             LoadReleasedChanges(headerUid, listNotFound)
             'Alle OPEN-Changes in DB löschen
-            DBLayer.DeleteMarkupItemLayer(m_ds, headerUid, "OPEN")
+            DBLayer.DeleteMarkupItemLayer(m_ds, headerUid, MarkupStates.Open)
         End If
 
         'Markup deaktivieren
@@ -362,7 +362,7 @@ Public Class Markup
         If dat IsNot Nothing AndAlso dat.Length > 1 Then
             ' The layer GUID is the row key, so each SaveLayer updates the same row for the
             ' session. UserID must be numeric and fit a Short here, or CShort throws.
-            DBLayer.InsertUpdateLayer(m_ds, m_CurrentLayerGUID, m_MarkupGUID, GetDWGName(), DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), m_CurrentLayer.Name, dat, "OPEN", CShort(UserID))
+            DBLayer.InsertUpdateLayer(m_ds, m_CurrentLayerGUID, m_MarkupGUID, GetDWGName(), DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), m_CurrentLayer.Name, dat, MarkupStates.Open, CShort(UserID))
             Return True
         End If
         Return False
@@ -477,7 +477,7 @@ Public Class Markup
                 If Change.ID = Guid.Empty Then
                     Change.ID = Guid.NewGuid()
                     Dim dat = DBLayer.SerializeItemData(Change)
-                    DBLayer.InsertUpdateChange(m_ds, Change.ID, m_MarkupGUID, GetDWGName(), DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), m_CurrentLayer.Name, dat, "OPEN", CShort(UserID))
+                    DBLayer.InsertUpdateChange(m_ds, Change.ID, m_MarkupGUID, GetDWGName(), DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), m_CurrentLayer.Name, dat, MarkupStates.Open, CShort(UserID))
                 End If
             Next
             Return True
@@ -496,7 +496,7 @@ Public Class Markup
                     newItem.ID = Guid.NewGuid()
                 End If
                 Dim dat = DBLayer.SerializeItemData(newItem)
-                DBLayer.InsertUpdateNewItem(m_ds, newItem.ID, m_MarkupGUID, GetDWGName(), DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), m_CurrentLayer.Name, dat, "OPEN", CShort(UserID))
+                DBLayer.InsertUpdateNewItem(m_ds, newItem.ID, m_MarkupGUID, GetDWGName(), DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), m_CurrentLayer.Name, dat, MarkupStates.Open, CShort(UserID))
             Next
             Return True
         End If
@@ -555,7 +555,7 @@ Public Class Markup
     Private Sub LoadReleasedChanges(headerUID As Guid?, listNotFound As List(Of String))
         Dim dwgName As String = XMLDoc.CurrentXMLDoc.DWGPath
         Dim dwfName As String = DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath)
-        Dim state() As String = {"RELEASED", "REVIEW", "FIXED"}
+        Dim state() As String = {MarkupStates.Released, MarkupStates.Review, MarkupStates.Fixed}
         Dim dt As DataTable
         If headerUID.HasValue Then
             dt = DBLayer.SelectChangeByDwgOrDwfName(m_ds, headerUID.Value, dwgName, dwfName, state)
@@ -691,7 +691,7 @@ Public Class Markup
                 End If
             ElseIf e.CommandObj IsNot Nothing AndAlso TypeOf e.CommandObj Is ISHGBase AndAlso IsNewItem(CType(e.CommandObj, ISHGBase)) Then
             ElseIf TypeOf e.CommandObj Is ISHGBase AndAlso Not AllowGewerkIdChange(CStr(CType(e.CommandObj, ISHGBase).GewerkID)) Then
-            ElseIf e.CommandText = "GripPointMove" AndAlso e.RealCommandText = "Commit" Then
+            ElseIf e.CommandText = ISHGDocument.DrawCommands.GripPointMove AndAlso e.RealCommandText = ISHGDocument.DrawCommands.Commit Then
                 If TypeOf e.CommandObj Is ISHGIcon OrElse TypeOf e.CommandObj Is ISHGGroupInstance Then
                     Dim item As ISHGBase = CType(e.CommandObj, ISHGBase)
                     ' When the grip belongs to an attribute of a group instance, the attribute

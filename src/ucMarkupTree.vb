@@ -425,7 +425,7 @@ Public Class ucMarkupTree
 
     Private Function GetChangeNodes(ds As ISHDataSource, headerGuid As Guid) As MarkupElementChangeNode()
 
-        Dim dt As DataTable = DBLayer.SelectChange(ds, headerGuid, New String() {"RELEASED"})
+        Dim dt As DataTable = DBLayer.SelectChange(ds, headerGuid, New String() {MarkupStates.Released})
 
         Dim nodes As New List(Of MarkupElementChangeNode)
 
@@ -808,8 +808,8 @@ Public Class ucMarkupTree
                                 If doc.Aktenzeichnung IsNot Nothing AndAlso doc.Aktenzeichnung IsNot String.Empty Then
                                     If doc.Aktenzeichnung <> "" Then
                                         Dim headerUID As New Guid(doc.Aktenzeichnung)
-                                        DBLayer.UpdateHeaderState(Me.m_ds, headerUID, "REVIEW", m_UserId)
-                                        DBLayer.UpdateLayerStateByHeaderUid(Me.m_ds, headerUID, "REVIEW", m_UserId)
+                                        DBLayer.UpdateHeaderState(Me.m_ds, headerUID, MarkupStates.Review, m_UserId)
+                                        DBLayer.UpdateLayerStateByHeaderUid(Me.m_ds, headerUID, MarkupStates.Review, m_UserId)
                                     End If
                                 End If
                             End If
