@@ -514,7 +514,7 @@ Public Class DBLayer
                         End If
                         If dictItems.ContainsKey(change.GraphObject.Name) Then
                             Dim item As MarkupNewItem = dictItems(change.GraphObject.Name)
-                            DeleteFromItmesTable(ds, change.GraphObject, row("DWG_NAME").ToString(), item.ID)
+                            DeleteFromItemsTable(ds, change.GraphObject, row("DWG_NAME").ToString(), item.ID)
                         End If
                     End If
                 End If
@@ -546,7 +546,7 @@ Public Class DBLayer
                 Dim obj As Object = DeSerializeChangeData(row("DATA"))
                 If TypeOf obj Is MarkupNewItem Then
                     Dim item As MarkupNewItem = obj
-                    DeleteFromItmesTable(ds, item.GraphObject, row("DWG_NAME").ToString, item.ID)
+                    DeleteFromItemsTable(ds, item.GraphObject, row("DWG_NAME").ToString, item.ID)
                 End If
             End If
         Next
@@ -613,7 +613,7 @@ Public Class DBLayer
         insertMan.PerformInsert()
 
     End Sub
-    Private Shared Sub DeleteFromItmesTable(ByVal ds As ISHDataSource, ByVal base As ISHGBase, ByVal dwgName As String, ByVal elementId As Guid)
+    Private Shared Sub DeleteFromItemsTable(ByVal ds As ISHDataSource, ByVal base As ISHGBase, ByVal dwgName As String, ByVal elementId As Guid)
 
         Dim tableName As String = ""
         If base.GetType = GetType(ISHGGroupInstance) OrElse base.GetType() = GetType(ISHGIcon) OrElse base.GetType() = GetType(ISHGScriptIcon) Then

@@ -402,32 +402,32 @@ Public Class Markup
     ''' wins. Other elements are matched by key, and then by AcadHandle.
     ''' </summary>
     Private Sub UpdateChange(Doc As ISHGDocument, Change As MarkupChange, listNotFound As List(Of String))
-        Dim base1 As ISHGBase = Nothing
+        Dim target As ISHGBase = Nothing
         If TypeOf Change.GraphObject Is ISHGAttribute Then
             Dim attribute = CType(Change.GraphObject, ISHGAttribute)
             Dim parentBase = DirectCast(Doc.GraphObjects(attribute.ParentElementName), ISHGGroupInstance)
             If parentBase IsNot Nothing Then
                 For Each at In parentBase.Attributes
                     If at.AcadTag = attribute.AcadTag Then
-                        base1 = CType(at, ISHGBase)
+                        target = CType(at, ISHGBase)
                     End If
                 Next
             End If
         Else
-            base1 = DirectCast(Doc.GraphObjects(Change.GraphObject.GetKey()), ISHGBase)
-            If base1 Is Nothing AndAlso Change.GraphObject.AcadHandle IsNot Nothing Then 'versuche 2.Plan, 1.Block
+            target = DirectCast(Doc.GraphObjects(Change.GraphObject.GetKey()), ISHGBase)
+            If target Is Nothing AndAlso Change.GraphObject.AcadHandle IsNot Nothing Then 'versuche 2.Plan, 1.Block
                 For Each tBase As ISHGBase In Doc.GraphObjects
                     ' Only elements with an empty MarkupElementId are candidates, so objects
                     ' from markup layers or new items are never picked by handle.
                     If Change.GraphObject.AcadHandle = tBase.AcadHandle AndAlso tBase.MarkupElementId = String.Empty Then
-                        base1 = tBase
+                        target = tBase
                         Exit For
                     End If
                 Next
             End If
             ' Pass Nothing for listNotFound to skip reporting. Deleted changes and graph
             ' groups are never reported as missing.
-            If Not Change.IsDeleted AndAlso base1 Is Nothing AndAlso listNotFound IsNot Nothing Then
+            If Not Change.IsDeleted AndAlso target Is Nothing AndAlso listNotFound IsNot Nothing Then
                 If Change.GraphObject?.GraphObjectType = GraphObjectType.enuIshGraphGroup Then
                 Else
                     listNotFound.Add($"Element wurde nicht in Plan gefunden - Handle: {Change.GraphObject.AcadHandle}, LayerName: {Change.GraphObject.AcadLayer}, BlockName: {Change.GraphObject.BlockName}, Elementname: {Change.GraphObject.Name}, ID: {Change.ID}")
@@ -435,34 +435,34 @@ Public Class Markup
             End If
         End If
 
-        If base1 IsNot Nothing Then
-            base1.SuspendAE()
+        If target IsNot Nothing Then
+            target.SuspendAE()
             If Change.PropertyName <> String.Empty Then
-                Dim themefields As ThemeFieldValCollection = CType(base1.AttachedObjects, ISHGraphNode).ThemeFieldValColl
+                Dim themefields As ThemeFieldValCollection = CType(target.AttachedObjects, ISHGraphNode).ThemeFieldValColl
                 themefields(Change.PropertyName) = CStr(Change.NewValue)
             ElseIf Change.NewPosition IsNot Nothing Then
-                base1.X = Change.NewPosition.X
-                base1.Y = Change.NewPosition.Y
-                base1.Z = Change.NewPosition.Z
+                target.X = Change.NewPosition.X
+                target.Y = Change.NewPosition.Y
+                target.Z = Change.NewPosition.Z
                 ' A move also applies the stored rotation.
-                base1.Rotation = Change.NewRotation
+                target.Rotation = Change.NewRotation
             ElseIf Change.OldRotation <> Change.NewRotation Then
-                base1.Rotation = Change.NewRotation
+                target.Rotation = Change.NewRotation
             ElseIf Change.IsDeleted Then
-                Doc.GraphObjects.Remove(base1.Name)
+                Doc.GraphObjects.Remove(target.Name)
             ElseIf Change.GraphObject IsNot Nothing Then
-                If Change.GraphObject.RKVId <> base1.RKVId Then
+                If Change.GraphObject.RKVId <> target.RKVId Then
                     '=== Ändere RKVID
-                    base1.RKVId = Change.GraphObject.RKVId
+                    target.RKVId = Change.GraphObject.RKVId
                 End If
             End If
             ' Any change to a group instance refreshes its attribute values and redraws the
             ' DWF view.
-            If TypeOf base1 Is ISHGGroupInstance Then
-                CType(base1, ISHGGroupInstance).RefreshAttributeValues()
+            If TypeOf target Is ISHGGroupInstance Then
+                CType(target, ISHGGroupInstance).RefreshAttributeValues()
                 PlugInManager.Instance.RefreshDWFView()
             End If
-            base1.ResumeAE()
+            target.ResumeAE()
         End If
     End Sub
 
@@ -589,9 +589,9 @@ Public Class Markup
         End If
     End Sub
 
-    Private Sub UpdateNewItems(dtNewItmes As DataTable, doc As ISHGDocument)
-        If dtNewItmes?.Rows.Count > 0 Then
-            For Each row In dtNewItmes.Rows
+    Private Sub UpdateNewItems(dtNewItems As DataTable, doc As ISHGDocument)
+        If dtNewItems?.Rows.Count > 0 Then
+            For Each row In dtNewItems.Rows
                 Dim item As MarkupNewItem = DBLayer.DeSerializeChangeData(CType(row("DATA"), Byte()))
                 item.GraphObject.SuspendAE()
                 ' Definitions and layers are only added when missing, so several items sharing
@@ -753,7 +753,7 @@ Public Class Markup
         End If
     End Sub
 
-    Private Function AllowGewerkIdChange(gwerkId As String) As Boolean
+    Private Function AllowGewerkIdChange(gewerkId As String) As Boolean
         Return True
     End Function
 

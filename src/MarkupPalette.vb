@@ -103,7 +103,7 @@ Public Class MarkupPalette
     ''' </summary>
     Private Sub LoadPaletteItems(ByVal doc As XMLDoc, ByVal items As List(Of PaletteItem), ByVal paletteName As String)
         Dim width = 128
-        Dim heigth = 128
+        Dim height = 128
 
         ' Muss hier wahrscheinlich ausgeführt werden damit die Symbole beim Zeichnen
         doc.GraphDoc.InitAfterDeserialize()
@@ -127,7 +127,7 @@ Public Class MarkupPalette
                 Dim tmpW = width - 4
                 ' The longer side gets 124 px and the other keeps the aspect ratio, for example
                 ' extents 200 x 100 give 124 x 62.
-                Dim tmpH = heigth - 4
+                Dim tmpH = height - 4
                 ' Entzerren des Bilds
                 If doc.GraphDoc.ViewPortCAD.Width > doc.GraphDoc.ViewPortCAD.Heigth Then
                     tmpH = tmpH * (doc.GraphDoc.ViewPortCAD.Heigth / doc.GraphDoc.ViewPortCAD.Width)
@@ -139,11 +139,11 @@ Public Class MarkupPalette
                 doc.GraphDoc.SetViewPortScreen(New Drawing.Point(1, 1), New PointF(tmpW, tmpH))
 
 
-                Dim bmp = New Bitmap(width, heigth)
+                Dim bmp = New Bitmap(width, height)
 
                 ' The instance's scale is saved and restored after drawing.
-                Dim sngOldXPos = gInstance.ScaleX
-                Dim sngOldYPos = gInstance.ScaleY
+                Dim oldScaleX = gInstance.ScaleX
+                Dim oldScaleY = gInstance.ScaleY
 
                 ' Drawing errors are swallowed, so the item is still added with a blank or partial
                 ' bitmap.
@@ -167,8 +167,8 @@ Public Class MarkupPalette
 
                 End Try
                 ' Outside the inner Try, so the scale is restored even when drawing fails.
-                gInstance.ScaleX = sngOldXPos
-                gInstance.ScaleY = sngOldYPos
+                gInstance.ScaleX = oldScaleX
+                gInstance.ScaleY = oldScaleY
                 items.Add(New PaletteItem(doc, gInstance, bmp, paletteName))
 
             Next
@@ -305,7 +305,7 @@ Public Class MarkupPalette
                     Case ISHGDocument.DrawCommands.Commit '' Kommt vom ISHDocument
                         ' Index 4 is the palette item passed by DrawItem.
                         Dim paletItem As PaletteItem = DirectCast(CType(e.CommandArgs, Object())(4), PaletteItem)
-                        Dim theme = CType(paletItem.Item.AttachedObjects, ISHGraphNode)
+                        Dim paletteNode = CType(paletItem.Item.AttachedObjects, ISHGraphNode)
 
                         Dim item As ISHGGroupInstance = DirectCast(e.CommandObj, ISHGGroupInstance)
                         Dim newDef As ISHGGroupDefinition = DirectCast(item.Document.GeomGroupDefinitions(item.BlockName), ISHGGroupDefinition)
@@ -331,21 +331,20 @@ Public Class MarkupPalette
                         item.Attributes = CType(paletItem.Item, ISHGGroupInstance).Attributes
 
                         ' A symbol without a theme node is placed without one.
-                        If theme IsNot Nothing Then
+                        If paletteNode IsNot Nothing Then
                             ' The theme is copied from the palette document when the main document
                             ' lacks it.
-                            If Not XMLDoc.MainXMLDoc.Themes.ContainsKey(CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme) Then
-                                Dim themeTmp = CType(paletItem.Item.AttachedObjects, ISHGraphNode)
-                                XMLDoc.MainXMLDoc.Themes.Add(paletItem.XMLDoc.Themes(themeTmp.ImportedTheme), themeTmp.ImportedTheme)
+                            If Not XMLDoc.MainXMLDoc.Themes.ContainsKey(paletteNode.ImportedTheme) Then
+                                XMLDoc.MainXMLDoc.Themes.Add(paletItem.XMLDoc.Themes(paletteNode.ImportedTheme), paletteNode.ImportedTheme)
                             End If
 
                             ' A new node is made so the placed item does not share the palette item's
                             ' node.
-                            Dim ntheme = New ISHGraphNode
-                            ntheme.ThemeStr = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme
-                            ntheme.ImportedTheme = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedTheme
-                            ntheme.ImportedValues = CType(paletItem.Item.AttachedObjects, ISHGraphNode).ImportedValues
-                            item.AttachedObjects = ntheme
+                            Dim newNode = New ISHGraphNode
+                            newNode.ThemeStr = paletteNode.ImportedTheme
+                            newNode.ImportedTheme = paletteNode.ImportedTheme
+                            newNode.ImportedValues = paletteNode.ImportedValues
+                            item.AttachedObjects = newNode
                         End If
 
                         ' Item auswählen.

@@ -583,7 +583,7 @@ Public Class ucMarkupTree
         BuildTree(m_ds, m_secPol, m_UserId)
     End Sub
 
-    Private Sub mnuFilterOpen_Click(sender As Object, e As EventArgs) Handles mnuFilterClosed.Click, mnuFilterCloudExport.Click, mnuFilterFixed.Click, mnuFilterReviewed.Click, mnuFilterReleased.Click, mnuFilterInvalid.Click, mnuFilterOpen.Click, mnuFilterAborted.Click
+    Private Sub mnuFilter_Click(sender As Object, e As EventArgs) Handles mnuFilterClosed.Click, mnuFilterCloudExport.Click, mnuFilterFixed.Click, mnuFilterReviewed.Click, mnuFilterReleased.Click, mnuFilterInvalid.Click, mnuFilterOpen.Click, mnuFilterAborted.Click
         BuildTree(m_ds, m_secPol, m_UserId)
     End Sub
 
@@ -646,7 +646,7 @@ Public Class ucMarkupTree
     ''' Right-click selects only the clicked cell, so SelectedTreeNode gives the clicked row when a
     ''' context menu opens. An index of -1 means a header or empty area, which is ignored.
     ''' </summary>
-    Private Sub tgvMarkup_MouseClick(sender As Object, e As MouseEventArgs) Handles tgvMarkup.MouseDown
+    Private Sub tgvMarkup_MouseDown(sender As Object, e As MouseEventArgs) Handles tgvMarkup.MouseDown
         Try
             If e.Button = MouseButtons.Right Then
                 Dim hittestInfo As DataGridView.HitTestInfo = tgvMarkup.HitTest(e.X, e.Y)
@@ -700,13 +700,13 @@ Public Class ucMarkupTree
                             ' Plain elements go to Markierungen, IS_CHANGE rows to Änderungen, and
                             ' IS_NEW rows to Neue Elemente. The flags are tested in this order, so
                             ' a row with several flags goes to the first branch that matches.
-                            Dim nodeChanges As New MarkupFolderNode("Markierungen", "RevisionCloud")
+                            Dim nodeMarkups As New MarkupFolderNode("Markierungen", "RevisionCloud")
+                            e.Node.Nodes.Add(nodeMarkups)
+                            nodeMarkups.SetValue()
+
+                            Dim nodeChanges As New MarkupFolderNode("Änderungen", "Tools")
                             e.Node.Nodes.Add(nodeChanges)
                             nodeChanges.SetValue()
-
-                            Dim nodeNewMarkups As New MarkupFolderNode("Änderungen", "Tools")
-                            e.Node.Nodes.Add(nodeNewMarkups)
-                            nodeNewMarkups.SetValue()
 
                             Dim nodeCopiedMarkups As New MarkupFolderNode("Kopierte", "Folder")
                             e.Node.Nodes.Add(nodeCopiedMarkups)
@@ -716,8 +716,8 @@ Public Class ucMarkupTree
                             e.Node.Nodes.Add(nodeNewItems)
                             nodeNewItems.SetValue()
 
-                            nodeChanges.ContextMenuStrip = Me.FolderNodeContextMenu
-                            nodeNewMarkups.ContextMenuStrip = Me.FolderChangeNodeContextMenu
+                            nodeMarkups.ContextMenuStrip = Me.FolderNodeContextMenu
+                            nodeChanges.ContextMenuStrip = Me.FolderChangeNodeContextMenu
                             nodeNewItems.ContextMenuStrip = Me.FolderNewItemContextMenu
 
                             For Each element In DirectCast(e.Node.Tag, DataTable).Rows
@@ -726,7 +726,7 @@ Public Class ucMarkupTree
                                 If element("IS_CHANGE") = False AndAlso element("IS_COPY") = False AndAlso element("IS_NEW") = False Then
                                     Dim childNodes = GetElementNodes(element("UID"), element)
                                     For Each child In childNodes
-                                        nodeChanges.Nodes.Add(child)
+                                        nodeMarkups.Nodes.Add(child)
                                         child.SetValue()
                                     Next
 
@@ -737,7 +737,7 @@ Public Class ucMarkupTree
                                                                      DBLayer.SelectLayerByUid(m_ds, element("UID")).Rows(0)("DATA"),
                                                                      element)
 
-                                    nodeNewMarkups.Nodes.Add(changedItem)
+                                    nodeChanges.Nodes.Add(changedItem)
                                     changedItem.SetValue()
 
                                 ElseIf element("IS_COPY") = True Then
@@ -758,8 +758,8 @@ Public Class ucMarkupTree
                             Next
 
                             'leere Verzeichnisse löschen
+                            If nodeMarkups.Nodes.Count = 0 Then nodeMarkups.Remove()
                             If nodeChanges.Nodes.Count = 0 Then nodeChanges.Remove()
-                            If nodeNewMarkups.Nodes.Count = 0 Then nodeNewMarkups.Remove()
                             If nodeCopiedMarkups.Nodes.Count = 0 Then nodeCopiedMarkups.Remove()
 
                             'Daten aufräumen
