@@ -16,7 +16,7 @@ Public Class MarkupNewItem
 #End Region
 
 #Region "New"
-    Public Sub New(ByVal graphObject As ISHGBase, ByVal definition As ISH.ISH2DEngine.ISHGraphObjects.ISHGGroupDefinition, ByVal sourceDWG As String, ByVal theme As ISHTheme)
+    Public Sub New(ByVal graphObject As ISHGBase, ByVal definition As ISHGGroupDefinition, ByVal sourceDWG As String, ByVal theme As ISHTheme)
 
         Me.GraphObject = graphObject
         Me.Definition = definition

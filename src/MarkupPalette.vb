@@ -194,11 +194,10 @@ Public Class MarkupPalette
             Dim doc = XMLDoc.CurrentXMLDoc
             With doc.GraphDoc
                 .SuspendAE()
-                Dim selItem As PaletteItem = item
                 ' The definition is deep-copied through serialization so the current drawing does
                 ' not share the palette document's object.
-                If Not .GeomGroupDefinitions.ContainsKey(selItem.Item.BlockName) Then
-                    Dim gDef As ISHGGroupDefinition = CType(selItem.Item.Document.GeomGroupDefinitions.Item(selItem.Item.BlockName), ISHGGroupDefinition)
+                If Not .GeomGroupDefinitions.ContainsKey(item.Item.BlockName) Then
+                    Dim gDef As ISHGGroupDefinition = CType(item.Item.Document.GeomGroupDefinitions.Item(item.Item.BlockName), ISHGGroupDefinition)
                     gDef = CType(CopyObject(gDef), ISHGGroupDefinition)
                     .AddGroupDefiniton(gDef.Name, gDef)
                 End If
@@ -207,32 +206,32 @@ Public Class MarkupPalette
                 Dim lastLayer As ISHLayer
                 ' New layers get red, width 4 and draw order 90 without inheriting; existing
                 ' layers keep their settings.
-                If .LayerManager.GetLayer(selItem.Item.LayerName) Is Nothing Then
-                    lastLayer = .LayerManager.AddLayer(selItem.Item.LayerName, "ISH")
+                If .LayerManager.GetLayer(item.Item.LayerName) Is Nothing Then
+                    lastLayer = .LayerManager.AddLayer(item.Item.LayerName, "ISH")
                     lastLayer.InheritFromParent = False
                     lastLayer.Color = Drawing.Color.Red
                     lastLayer.LineWidth = 4
                     lastLayer.DrawOrder = 90
                 Else
-                    lastLayer = .LayerManager.GetLayer(selItem.Item.LayerName)
+                    lastLayer = .LayerManager.GetLayer(item.Item.LayerName)
                 End If
                 ' Made current so the symbol is placed on this layer.
                 .LayerManager.SetCurrentLayer(lastLayer.Name)
 
                 ' Themen hinzufügen.
-                If Not selItem.Item.AttachedObjects Is Nothing Then
-                    AddTheme(CType(selItem.Item.AttachedObjects, ISHGraphNode))
+                If Not item.Item.AttachedObjects Is Nothing Then
+                    AddTheme(CType(item.Item.AttachedObjects, ISHGraphNode))
                 End If
 
                 ' Path relative to the root with the DWG file name, for example
                 ' "C:\Sym\Elektro\a.dwf" with DWG "a.dwg" gives "Elektro\a.dwg".
-                Dim cadPath As String = selItem.XMLDoc.XMLPath
+                Dim cadPath As String = item.XMLDoc.XMLPath
                 cadPath = cadPath.Replace(SymbolsRootPath, "").TrimStart("\"c, "/"c)
-                cadPath = cadPath.Substring(0, cadPath.Length - Path.GetFileName(selItem.XMLDoc.XMLPath).Length)
-                cadPath &= Path.GetFileName(selItem.XMLDoc.DWGPath)
+                cadPath = cadPath.Substring(0, cadPath.Length - Path.GetFileName(item.XMLDoc.XMLPath).Length)
+                cadPath &= Path.GetFileName(item.XMLDoc.DWGPath)
                 ' The argument order is read by On2DEngineCommandExecute: index 1 path, 2
                 ' GewerkID, 3 ConfigId, 4 palette item.
-                .ExcecuteCmd(ISHGDocument.DrawCommands.SymbolBlock, selItem.Item.BlockName, cadPath, selItem.Item.GewerkID, selItem.Item.ConfigId, selItem)
+                .ExcecuteCmd(ISHGDocument.DrawCommands.SymbolBlock, item.Item.BlockName, cadPath, item.Item.GewerkID, item.Item.ConfigId, item)
                 .ResumeAE()
                 ' Set after the command is issued, so the commit handler accepts the result.
                 m_CommandExecuted = True
@@ -250,11 +249,11 @@ Public Class MarkupPalette
     Private Sub AddTheme(ByVal gnode As ISHGraphNode)
         If Not gnode.ImportedTheme = String.Empty AndAlso Not gnode.ImportedValues Is Nothing Then
             Dim theme As ISHTheme = Nothing
-            If Not ISH.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.ContainsKey(gnode.ImportedTheme) Then
+            If Not XMLDoc.MainXMLDoc.Themes.ContainsKey(gnode.ImportedTheme) Then
                 theme = New ISHTheme(gnode.ImportedTheme)
-                ISH.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes.Add(theme, theme.ThemeName)
+                XMLDoc.MainXMLDoc.Themes.Add(theme, theme.ThemeName)
             Else
-                theme = CType(ISH.XMLStructure.XMLDocument.XMLDoc.MainXMLDoc.Themes(gnode.ImportedTheme), Global.ISH.XMLStructure.ISHTheme)
+                theme = CType(XMLDoc.MainXMLDoc.Themes(gnode.ImportedTheme), ISHTheme)
             End If
             For Each field As String In gnode.ImportedValues.AllKeys
                 Dim row As DataRow = theme.GetField(field)
@@ -262,7 +261,7 @@ Public Class MarkupPalette
                     row = theme.FieldTable.NewRow()
                     row(ISHTheme.ThemeFieldCols.Name) = field
                     row(ISHTheme.ThemeFieldCols.DisplayName) = field
-                    row(ISHTheme.ThemeFieldCols.TypeInt) = Global.ISH.XMLStructure.ISHTheme.ThemeFieldDataTyp.VarChar
+                    row(ISHTheme.ThemeFieldCols.TypeInt) = ISHTheme.ThemeFieldDataTyp.VarChar
                     theme.AddField(row)
                 End If
             Next
@@ -402,7 +401,7 @@ Public Class MarkupPalette
     ''' </summary>
     Public Async Function LoadPaletts() As Task
         Try
-            Dim result As Boolean = Await LoadPalettsAsync()
+            Await LoadPalettsAsync()
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(MarkupPalette), "Fehler beim laden der Paletten." & vbCrLf & ex.Message, ex)
         End Try

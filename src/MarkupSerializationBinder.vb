@@ -18,7 +18,7 @@ Public Class MarkupSerializationBinder
             ' Use the Assembly object to load the Type.
             Dim objType As Type = objAssembly.GetType(typeName)
             ' If an instance of the Type is found, return it.
-            If objType Is Nothing = False Then Return objType
+            If objType IsNot Nothing Then Return objType
         Catch ex As Exception
         End Try
 
