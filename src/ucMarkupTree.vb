@@ -321,17 +321,17 @@ Public Class ucMarkupTree
             For Each dwg In group.dwgs
 
                 '[R]echtsklick erstellen
-                Dim layerNode = New MarkupFolderNode(dwg.dwgName, "dwg")
-                layerNode.ContextMenuStrip = Me.LayerNodeContextMenu
+                Dim dwgNode = New MarkupFolderNode(dwg.dwgName, "dwg")
+                dwgNode.ContextMenuStrip = Me.LayerNodeContextMenu
 
-                headerNode.Nodes.Add(layerNode)
-                layerNode.SetValue()
+                headerNode.Nodes.Add(dwgNode)
+                dwgNode.SetValue()
 
                 For Each dwf In dwg.dwfs
 
                     '[D]wf erstellen
                     Dim dwfNode = New MarkupFolderNode(dwf.dwfName, "dwf")
-                    layerNode.Nodes.Add(dwfNode)
+                    dwgNode.Nodes.Add(dwfNode)
                     dwfNode.SetValue()
 
                     'Elemente erstellen
