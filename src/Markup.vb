@@ -409,7 +409,7 @@ Public Class Markup
             If parentBase IsNot Nothing Then
                 For Each at In parentBase.Attributes
                     If at.AcadTag = attribute.AcadTag Then
-                        target = CType(at, ISHGBase)
+                        target = at
                     End If
                 Next
             End If

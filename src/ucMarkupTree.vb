@@ -487,7 +487,7 @@ Public Class ucMarkupTree
                 ClearTree(child)
             Next
         End If
-        DirectCast(node, DataGridViewBand).Dispose()
+        node.Dispose()
         node = Nothing
     End Sub
 
